@@ -7,6 +7,7 @@ Public Class App
     ''' Loads the settings once, before App.Configuration is first used.
     ''' </summary>
     Shared Sub New()
+        Configuration.SetDefaults()
         Configuration.Initialize()
     End Sub
 End Class

@@ -119,7 +119,7 @@ Public Class AppConfig
         ' already stored unreadable.
         _config.EncryptionKey = "ENCRYPTION_KEY_PLACEHOLDER"
         ' These are property names, so renaming a listed property also means updating this list.
-        _config.PropertiesToEncrypt = "PROPERTIES_TO_ENCRYPT_PLACEHOLDER"
+        _config.PropertiesToEncrypt = "SQLPassword,ToterPassword"
         Return _config
 
     End Function

@@ -32,11 +32,12 @@ Public Class DatabasePurgeManager
     Protected Overrides Sub ThreadMain()
 
         WaitForSignal()
+        InitManager()
 
-        Dim waitHandles As WaitHandle() = {WaitingForExitSignal, m_PerformCleanupNow, m_PerformImmediatePurge}
+        Dim waitHandles As WaitHandle() = {ShutdownRequested, m_PerformCleanupNow, m_PerformImmediatePurge}
         Dim signaled As Integer = 0
 
-        While Not WaitingForExitSignal.WaitOne(0, False)
+        While Not ShutdownRequested.WaitOne(0, False)
             ' The result indexes waitHandles: 0 means exit, 1 means a config refresh, 2 means a
             ' purge.
             signaled = WaitHandle.WaitAny(waitHandles)
@@ -48,12 +49,13 @@ Public Class DatabasePurgeManager
             End Select
         End While
 
+        ShutdownManager()
         ThreadExit()
     End Sub
 
 
     Protected Sub InitManager()
-        log.Log(RenleTro.Logger.LogLevel.Info, "{0} Starting.")
+        log.Log(RenleTro.Logger.LogLevel.Info, "{0} Starting.", Name)
 
         RefreshConfig()
 
@@ -67,7 +69,7 @@ Public Class DatabasePurgeManager
     End Sub
 
     Protected Sub ShutdownManager()
-        log.Log(RenleTro.Logger.LogLevel.Info, "{0} Shutting Down.")
+        log.Log(RenleTro.Logger.LogLevel.Info, "{0} Shutting Down.", Name)
         Dim temp As Boolean = m_ReadyPurgeCheck.Reset()
     End Sub
 
@@ -77,12 +79,12 @@ Public Class DatabasePurgeManager
         m_PurgeDates.Clear()
 
         ' Zero or negative retention leaves this table out of the purge.
-        If App.Configuration.RetentionEventLogDays > 0 Then
-            m_PurgeDates.Add(PurgeEventLogSql, App.Configuration.RetentionEventLogDays)
+        If App.Configuration.EventLogPurgeDays > 0 Then
+            m_PurgeDates.Add(PurgeEventLogSql, App.Configuration.EventLogPurgeDays)
         End If
 
-        If App.Configuration.RetentionTagDataLogDays > 0 Then
-            m_PurgeDates.Add(PurgeTagDataLogSql, App.Configuration.RetentionTagDataLogDays)
+        If App.Configuration.TagObservationLogPurgeDays > 0 Then
+            m_PurgeDates.Add(PurgeTagDataLogSql, App.Configuration.TagObservationLogPurgeDays)
         End If
     End Sub
 

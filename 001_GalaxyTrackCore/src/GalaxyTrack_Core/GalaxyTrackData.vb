@@ -66,6 +66,7 @@ Public Class GalaxyTrackData
                     Try
                         Using sqlComm As SqlCommand = dbSql.CreateCommand
                             sqlComm.CommandText = "spGalaxyTrackSerialNumberIsDuplicate"
+                            sqlComm.CommandType = CommandType.StoredProcedure
                             Dim SNParam As SqlParameter = sqlComm.Parameters.AddWithValue("@SerialNumber", SerialNumber)
                             Dim SNCustomerNbr As SqlParameter = sqlComm.Parameters.AddWithValue("@CustomerNbr", CustomerNbr)
                             Dim result As Integer = CInt(sqlComm.ExecuteScalar())
@@ -117,6 +118,7 @@ Public Class GalaxyTrackData
                     Try
                         Using sqlComm As SqlCommand = dbSql.CreateCommand
                             sqlComm.CommandText = "spGalacyTrackGetShopOrderData"
+                            sqlComm.CommandType = CommandType.StoredProcedure
                             sqlComm.Parameters.AddWithValue("@ShopOrderNbr", ShopOrder)
                             Using sdr As SqlDataReader = sqlComm.ExecuteReader
                                 If sdr.HasRows Then
@@ -228,6 +230,7 @@ Public Class GalaxyTrackData
             LogMessage(LogLevel.Trace, "Look for last sales order in ShopOrder '{0}' for Sales Order '{1}'", {ShopOrder, NewSalesOrderNumber})
             Using sqlComm As SqlCommand = dbSql.CreateCommand
                 sqlComm.CommandText = "spGalacyTrackGetLastSalesOrder"
+                sqlComm.CommandType = CommandType.StoredProcedure
                 Dim prmShopOrder As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@ShopOrderNbr", ShopOrder, 50, True))
                 Dim prmSalesOrder As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@NewSalesOrderNumber", NewSalesOrderNumber, 50, True))
 
@@ -368,6 +371,7 @@ Public Class GalaxyTrackData
         Try
             Using sqlComm As SqlCommand = cn.CreateCommand
                 sqlComm.CommandText = "spGalaxyTrackInsertTagObservationDetail"
+                sqlComm.CommandType = CommandType.StoredProcedure
                 Dim TimestampParam As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@Timestamp", TagObs.Timestamp, True))
                 Dim TagNumberParam As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@TagNumber", TagObs.TagNumber, 50, True))
 
@@ -474,13 +478,14 @@ Public Class GalaxyTrackData
         Try
             Using sqlComm As SqlCommand = cn.CreateCommand
                 sqlComm.CommandText = "spGalaxyTrackGetStationMasterByIPAddress"
+                sqlComm.CommandType = CommandType.StoredProcedure
                 Dim ipParam As SqlParameter = sqlComm.Parameters.AddWithValue("@IPAddress", IPAddress)
                 Using rdr As SqlDataReader = sqlComm.ExecuteReader()
                     If rdr.Read Then
                         stnMast = New StationMaster
                         stnMast.Name = GetSqlDataReaderString(rdr.Item("Name"), "", False)
                         stnMast.Description = GetSqlDataReaderString(rdr.Item("Description"), "", False)
-                        stnMast.LocationId = GetSqlDataReaderString(rdr.Item("LocationId"), "", False)
+                        stnMast.IPAddress = GetSqlDataReaderString(rdr.Item("LocationId"), "", False)
                         stnMast.StationAlias = GetSqlDataReaderString(rdr.Item("StationAlias"), "", False)
                     Else
                         stnMast = StationMaster.ErrorBuilder(Toter.ErrorCode.ReaderNotConfigured, "No such Reader with IP address '" & IPAddress & "'.")
@@ -512,7 +517,7 @@ Public Class GalaxyTrackData
                                 Dim stnMast As New StationMaster
                                 stnMast.Name = GetSqlDataReaderString(rdr.Item("Name"), Nothing, False)
                                 stnMast.Description = GetSqlDataReaderString(rdr.Item("Description"), "", False)
-                                stnMast.LocationId = GetSqlDataReaderString(rdr.Item("LocationId"), Nothing, False)
+                                stnMast.IPAddress = GetSqlDataReaderString(rdr.Item("LocationId"), Nothing, False)
                                 stnMast.StationAlias = GetSqlDataReaderString(rdr.Item("StationAlias"), Nothing, False)
                                 Stations.Add(stnMast)
                             End While
@@ -578,9 +583,9 @@ Public Class GalaxyTrackData
         ' The connection string decides which status is updated. A string matching neither
         ' configured string updates no status.
         Dim ConnectionString As String = cn.ConnectionString()
-        If ConnectionString = App.Configuration.GalaxyConnectionString Then
+        If ConnectionString = AppDataPath.GetGalaxyConnectionString() Then
             DataConnectionOK(Success, ErrMsg)
-        ElseIf ConnectionString = App.Configuration.ToterConnectionString Then
+        ElseIf ConnectionString = AppDataPath.GetToterConnectionString() Then
             ActivityConnectionOK(Success, ErrMsg)
         End If
 

@@ -47,7 +47,7 @@ Public Class GalaxyTrackHostService
     End Sub
 
     Public Function GetAllStations() As List(Of GalaxyTrackHostLibrary.StationInfo) Implements IGalaxyTrackHostService.GetAllStations
-        Return CoreLogic.GetAllStations()
+        Return Core.GetAllStations()
     End Function
 
     Public Function UpdateStationList() As Boolean Implements IGalaxyTrackHostService.UpdateStationList
@@ -66,7 +66,7 @@ Public Class GalaxyTrackHostService
             For Each subscriber As IGalaxyTrackHostServiceEvents In subscribers
                 Try
                     subscriber.StationChanged(EventType, Station)
-                Catch ex As System.ServiceModel.CommunicationException
+                Catch ex As Exception When TypeOf ex Is System.ServiceModel.CommunicationException OrElse TypeOf ex Is ObjectDisposedException
                     Dim msg As String = String.Format("Failed trying to update subscriber.  Adding channel to failedlist.  Reason: {0}:{1}", ex.GetType(), ex.StackTrace)
                     CoreDebug.GetTraceLogLevelCallback(RenleTro.Logger.LogLevel.Normal, msg)
                     unhandledSubscribers.Add(subscriber)

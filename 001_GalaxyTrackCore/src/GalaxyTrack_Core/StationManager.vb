@@ -95,9 +95,9 @@ Public Class StationManager
         If InitializeAllStations() = False Then
             Success = False
         Else
-            AddHandler GalaxyTrackData.ClientStatusUpdated, AddressOf OnStationStatusUpdate
+            AddHandler GalaxyTrackData.ClientStatusUpdate, AddressOf OnStationStatusUpdate
             AddHandler GalaxyTrackData.ClientTransactionReceived, AddressOf OnStationTransactionReceived
-            AddHandler GalaxyTrackData.ClientConnectionChange, AddressOf OnStationConnectionStatusChange
+            AddHandler GalaxyTrackData.ClientConnectionChanged, AddressOf OnStationConnectionStatusChange
 
             ' 1000 * 60 * 10 = 600000 ms, a check every 10 minutes. With the 15-minute threshold,
             ' a silent station can stay online for up to about 25 minutes.
@@ -118,9 +118,9 @@ Public Class StationManager
 		mShutdownInProgress = True
 
 		' Unhook first so no station messages arrive while the list is being emptied.
-		RemoveHandler GalaxyTrackData.ClientStatusUpdated, AddressOf OnStationStatusUpdate
+		RemoveHandler GalaxyTrackData.ClientStatusUpdate, AddressOf OnStationStatusUpdate
 		RemoveHandler GalaxyTrackData.ClientTransactionReceived, AddressOf OnStationTransactionReceived
-		RemoveHandler GalaxyTrackData.ClientConnectionChange, AddressOf OnStationConnectionStatusChange
+		RemoveHandler GalaxyTrackData.ClientConnectionChanged, AddressOf OnStationConnectionStatusChange
 
 		CloseAllStations()
 		RemoveAllStations()
@@ -170,9 +170,9 @@ Public Class StationManager
 				For Each StnInfo As StationInfo In mStnInfoList
 					Dim ArchiveThisStation As Boolean = True
 					For Each StnMaster As StationMaster In StnMasterList
-						' Stations are matched only by HostMachine.
-						If StnMaster.HostMachine = StnInfo.StnMaster.HostMachine Then
-							If StationMaster.AreEqual(StnMaster, StnInfo.StnMaster) = True Then
+						' Stations are matched only by IPAddress.
+						If StnMaster.IPAddress = StnInfo.StnMaster.IPAddress Then
+							If StationMaster.AreEqual(StnMaster, StnInfo.StnMaster) = False Then
 								' Only Name, Description and StationAlias are copied. The rest of
 								' the existing StnMaster is kept.
 								StnInfo.StnMaster.Name = StnMaster.Name
@@ -203,9 +203,9 @@ Public Class StationManager
 				For Each StnMaster As StationMaster In StnMasterList
 					Dim AddThisStation As Boolean = True
 					' This runs after the removals, so a host already in the list is never added
-					' twice. A repeated HostMachine in StnMasterList is added only once.
+					' twice. A repeated IPAddress in StnMasterList is added only once.
 					For Each StnInfo As StationInfo In mStnInfoList
-						If StnMaster.HostMachine = StnInfo.StnMaster.HostMachine Then
+						If StnMaster.IPAddress = StnInfo.StnMaster.IPAddress Then
 							AddThisStation = False
 							Exit For
 						End If
@@ -253,7 +253,7 @@ Public Class StationManager
 		Try
 			Try
 				' Resolves the input to an IP string so that both host names and addresses compare
-				' against HostMachine.
+				' against IPAddress.
 				IPAdrs = NetworkHelperMethods.GetHostIp(IPAdrs).ToString()
 			Catch ex As Exception
 				' If resolution fails, IPAddress.None is used and matches only a station
@@ -264,7 +264,7 @@ Public Class StationManager
 			' Returning inside SyncLock releases the lock.
 			SyncLock (mStnInfoList)
 				For Each Stn In mStnInfoList
-					If Stn.StnMaster.HostMachine = IPAdrs Then
+					If Stn.StnMaster.IPAddress = IPAdrs Then
 						Return (Stn)
 					End If
 				Next
@@ -279,7 +279,7 @@ Public Class StationManager
 
 		If StnStatusEvent Is Nothing = False Then
 			Try
-				Dim StnInfo As StationInfo = Me.LookupStationByIPAddress(StnStatusEvent.StnConfig.HostMachine)
+				Dim StnInfo As StationInfo = Me.LookupStationByIPAddress(StnStatusEvent.StnConfig.IPAddress)
 
 				If StnInfo Is Nothing = False Then
 					StnInfo.StnStatus = StnStatusEvent.NewStatus
@@ -385,7 +385,7 @@ Public Class StationManager
 #End Region
 #Region "GalaxyTrackData Event Handlers"
 	Private Sub OnStationStatusUpdate(ByVal StnMaster As StationMaster, ByVal NewStnStatus As StationStatus)
-		Dim StnInfo As StationInfo = LookupStationByIPAddress(StnMaster.HostMachine)
+		Dim StnInfo As StationInfo = LookupStationByIPAddress(StnMaster.IPAddress)
 
 		If IsNothing(StnInfo) = False Then
 			StnInfo.StnMaster = StnMaster
@@ -398,7 +398,7 @@ Public Class StationManager
 		End If
 	End Sub
 	Private Sub OnStationTransactionReceived(ByVal StnMaster As StationMaster, ByVal TransData As String)
-		Dim StnInfo As StationInfo = LookupStationByIPAddress(StnMaster.HostMachine)
+		Dim StnInfo As StationInfo = LookupStationByIPAddress(StnMaster.IPAddress)
 
 		If IsNothing(StnInfo) = False Then
 			StnInfo.StnMaster = StnMaster
@@ -409,7 +409,7 @@ Public Class StationManager
 	End Sub
 
 	Private Sub OnStationConnectionStatusChange(ByVal StnMaster As StationMaster, ByVal IsOnLine As Boolean)
-		Dim StnInfo As StationInfo = LookupStationByIPAddress(StnMaster.HostMachine)
+		Dim StnInfo As StationInfo = LookupStationByIPAddress(StnMaster.IPAddress)
 
 		If IsNothing(StnInfo) = False Then
 			StnInfo.StnMaster = StnMaster
