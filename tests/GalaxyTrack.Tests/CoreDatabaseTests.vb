@@ -77,7 +77,7 @@ Public Class CoreDatabaseTests
     <Fact>
     Public Sub DatabaseDown_CallsReturnFalseOrEmpty_AndTheCountThrows()
         Dim db As New DBManager
-        Assert.False(db.OpenDatabase(StandIn.ConnectionString(StandIn.DeadPort()), 5))
+        Assert.False(db.OpenDatabase(StandIn.ConnectionString(StandIn.FreePort()), 5))
         Assert.Empty(db.GetStationList())
         Assert.False(db.AddStation(New StationConfig With {.Name = "L1", .StationType = "Reader"}, 0))
         Assert.False(db.LogEvent(Date.Now, "Info", "x"))

@@ -13,6 +13,7 @@ Friend Module StandIn
     Friend ReadOnly Server As TdsServer = StartServer()
 
     Private Function StartServer() As TdsServer
+        RenleTro.Logger.Logger.LogFile = IO.Path.Combine(IO.Path.GetTempPath(), "GalaxyTrack.Tests.log")
         Dim s As New TdsServer(0, User, Password)
         s.Start()
         s.Data.Load(WriteData("[" & ToterCatalog & ".ShopOrders]" & vbLf & "ShopOrderNbr"))
@@ -35,9 +36,9 @@ Friend Module StandIn
     End Function
 
     ''' <summary>
-    ''' A loopback port that nothing listens on: a database that is down.
+    ''' A loopback port that nothing listens on (a database that is down, or a port for a host).
     ''' </summary>
-    Friend Function DeadPort() As Integer
+    Friend Function FreePort() As Integer
         Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         l.Start()
         Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
@@ -71,7 +72,7 @@ Friend Module StandIn
     ''' </summary>
     Friend Sub WithDatabaseDown(ByVal Action As Action)
         Dim saved As String = GalaxyTrack_Core.App.Configuration.SQLDataSource
-        GalaxyTrack_Core.App.Configuration.SQLDataSource = "127.0.0.1," & DeadPort()
+        GalaxyTrack_Core.App.Configuration.SQLDataSource = "127.0.0.1," & FreePort()
         Try
             Action()
         Finally

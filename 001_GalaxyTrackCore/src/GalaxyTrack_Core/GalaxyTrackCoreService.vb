@@ -24,7 +24,7 @@ Public Class GalaxyTrackCoreService
     End Sub
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-        Logger.Log(LogLevel.Info, "{0} {1} Starting, settings from {2}.", ServiceName, BuildInfo.VersionText, App.Configuration.Provider)
+        Logger.Log(LogLevel.Info, "{0} {1} Starting, database {2}.", ServiceName, BuildInfo.VersionText, App.Configuration.SQLDataSource)
         Core.StartStationManager()
         mPurgeManager = New DatabasePurgeManager
         mPurgeManager.Start()
