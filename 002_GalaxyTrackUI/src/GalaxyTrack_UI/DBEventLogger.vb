@@ -1,5 +1,5 @@
-Imports NorthernApex.Logger.Logger
-Imports NorthernApex.Logger
+Imports RenleTro.Logger.Logger
+Imports RenleTro.Logger
 Imports System.Threading
 
 Namespace GalaxyTrack_UI
@@ -7,13 +7,13 @@ Namespace GalaxyTrack_UI
 ''' Sends log messages to the database through DBManager.LogEvent.
 ''' </summary>
 Public Class DBEventLogger
-    Inherits NorthernApex.Logger.Logger
+    Inherits RenleTro.Logger.Logger
 
     Sub New()
-        MyBase.New(NorthernApex.Logger.LogLevel.Info)
+        MyBase.New(RenleTro.Logger.LogLevel.Info)
     End Sub
 
-    Sub New(ByVal AltLogger As NorthernApex.Logger.Logger)
+    Sub New(ByVal AltLogger As RenleTro.Logger.Logger)
         MyBase.New(AltLogger)
     End Sub
 
@@ -21,14 +21,14 @@ Public Class DBEventLogger
         MyBase.New(LogLevel)
     End Sub
 
-    Sub New(ByVal LogLevel As LogLevel, ByVal AltLogger As NorthernApex.Logger.Logger)
+    Sub New(ByVal LogLevel As LogLevel, ByVal AltLogger As RenleTro.Logger.Logger)
         MyBase.New(LogLevel, AltLogger)
     End Sub
 
     Private InLogMsgCount As Integer = 0
     Private InLogMsgLock As New Object
 
-    Protected Overrides Function LogMessage(ByVal Timestamp As Date, ByVal Level As NorthernApex.Logger.LogLevel, ByVal Fmt As String, ByVal ParamArray Params() As Object) As Boolean
+    Protected Overrides Function LogMessage(ByVal Timestamp As Date, ByVal Level As RenleTro.Logger.LogLevel, ByVal Fmt As String, ByVal ParamArray Params() As Object) As Boolean
 
         Dim RetVal As Boolean = False
 

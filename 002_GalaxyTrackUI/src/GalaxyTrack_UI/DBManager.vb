@@ -1,7 +1,7 @@
 Imports GalaxyTrackHostLibrary
 Imports System.Data.SqlClient
 Imports System.Runtime.CompilerServices
-Imports NorthernApex.Logger
+Imports RenleTro.Logger
 
 Namespace GalaxyTrack_UI
 ''' <summary>
@@ -9,7 +9,7 @@ Namespace GalaxyTrack_UI
 ''' database calls run one at a time.
 ''' </summary>
 Public Class DBManager
-    Inherits NorthernApex.Data.SqlConnectionManager
+    Inherits RenleTro.Data.SqlConnectionManager
 
     ''' <summary>
     ''' ConnStr is read when this shared instance is built. Configuration changes after that are not
@@ -50,6 +50,7 @@ Public Class DBManager
         Try
             Using Connection As New SqlConnection(ConnStr)
                 Dim cmd As New SqlCommand("StationUpdate", Connection)
+                cmd.CommandType = CommandType.StoredProcedure
                 Dim Params() As SqlParameter = AsParameterArray(StnInfo)
                 cmd.Parameters.AddRange(Params)
                 Connection.Open()
@@ -68,6 +69,7 @@ Public Class DBManager
         Try
             Using Connection As New SqlConnection(ConnStr)
                 Dim cmd As New SqlCommand("StationInsert", Connection)
+                cmd.CommandType = CommandType.StoredProcedure
                 Dim Params() As SqlParameter = AsParameterArray(StnInfo)
                 cmd.Parameters.AddRange(Params)
                 Connection.Open()
@@ -84,6 +86,7 @@ Public Class DBManager
         Try
             Using Connection As New SqlConnection(ConnStr)
                 Dim cmd As New SqlCommand("StationDelete", Connection)
+                cmd.CommandType = CommandType.StoredProcedure
                 ' Rows are matched by Name alone.
                 cmd.Parameters.Add(New SqlParameter("Name", Name))
                 Connection.Open()
@@ -100,6 +103,7 @@ Public Class DBManager
         Try
             Using Connection As New SqlConnection(ConnStr)
                 Dim cmd As New SqlCommand("LogEvent", Connection)
+                cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.Add(New SqlParameter("Timestamp", Timestamp))
                 cmd.Parameters.Add(New SqlParameter("Level", Level))
                 cmd.Parameters.Add(New SqlParameter("Message", Message))

@@ -9,6 +9,8 @@ Public Class StationConfiguration
 #Region "Default Values"
     Const DEFAULT_APPLICATIONNAME As String = "GalaxyTrackUI"
     Const DEFAULT_STATIONVIEWORDER As String = ""
+    Const DEFAULT_SETTINGSUPGRADED As Boolean = False
+    Const DEFAULT_COREENDPOINTNAME As String = "GalaxyTrackHostService"
 
     ''' <summary>
     ''' ReadOnly field rather than Const, because a Rectangle structure cannot be a Visual Basic
@@ -27,6 +29,16 @@ Public Class StationConfiguration
 #End Region
 
 #Region "Editable Values"
+
+    ''' <summary>
+    ''' Set once the values from the earlier My.Settings have been copied in.
+    ''' </summary>
+    Public Property SettingsUpgraded As Boolean
+
+    ''' <summary>
+    ''' The name of the client endpoint in App.config that reaches the Core's host service.
+    ''' </summary>
+    Public Property CoreEndpointName As String
 
     Public Property StationViewOrder As String
 
@@ -61,12 +73,15 @@ Public Class StationConfiguration
     Public Sub New()
         ' Initialize runs in the constructor, so the provider from OnCreateDefaultProvider is set
         ' up before the instance is returned.
+        Me.SetDefaults()
         Me.Initialize()
     End Sub
     ''' <summary>
     ''' Assigns every editable property, so a property added later also needs a default here.
     ''' </summary>
     Public Sub SetDefaults()
+        Me.SettingsUpgraded = DEFAULT_SETTINGSUPGRADED
+        Me.CoreEndpointName = DEFAULT_COREENDPOINTNAME
         Me.StationViewOrder = DEFAULT_STATIONVIEWORDER
 
         Me.Bounds = DEFAULT_BOUNDS
@@ -94,10 +109,10 @@ Public Class StationConfiguration
             appName = DEFAULT_APPLICATIONNAME
         End If
 
-        oProvider.Initialize(appName, sectionName)
-
-        ' Read and write errors reach the caller as exceptions rather than being displayed.
-        oProvider.ErrorDisplayMode = ConfigurationErrorDisplayModes.ThrowExceptions
+        ' The settings file is in the data folder, which must exist before it is read or written.
+        System.IO.Directory.CreateDirectory(AppSupport.ConnectionStrings.GetDataFolder())
+        oProvider.ConfigurationFile = System.IO.Path.Combine(AppSupport.ConnectionStrings.GetDataFolder(), appName & ".config")
+        oProvider.ConfigurationSection = sectionName
         oProvider.EncryptionKey = "ENCRYPTION_KEY_PLACEHOLDER"
 
         Return oProvider

@@ -143,7 +143,7 @@ Public Class frmEditStation
         If Me.txtName.Enabled Then
             For Each stn In Me._StnList
                 If (stationName = stn.Name) Then
-                    MessageBox.Show(String.Format("Station name {0} already exists", stationName), "Station", MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Warning)
+                    MessageBox.Show(String.Format("Station name {0} already exists", stationName), "Station", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Return False
                 End If
             Next
@@ -156,7 +156,7 @@ Public Class frmEditStation
                 ' IP address does not clash with itself. An empty IP address skips this check
                 ' entirely.
                 If (stationName <> stn.Name AndAlso ipAddress = stn.IPAddress) Then
-                    MessageBox.Show(String.Format("IP Address {0} already exists for a different station, {1}", ipAddress, stationName), "Station", MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Warning)
+                    MessageBox.Show(String.Format("IP Address {0} already exists for a different station, {1}", ipAddress, stationName), "Station", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Return False
                 End If
             Next
@@ -166,7 +166,7 @@ Public Class frmEditStation
         If (Me.cbEnableStationAlias.Checked) Then
             ' The alias is validated only while the box is checked, and only when OK is pressed.
             If (Me._AliasFormValidator.AllControlsAreValid() = False) Then
-                MessageBox.Show("Station Alias name can contain any alphanumeric character, underscore, dash, and period", "Station", MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Warning)
+                MessageBox.Show("Station Alias name can contain any alphanumeric character, underscore, dash, and period", "Station", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Me.txtStationAliasName.Focus()
                 Return False
             Else

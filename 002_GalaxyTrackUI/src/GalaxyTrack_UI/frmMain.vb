@@ -39,7 +39,7 @@ Public Class frmMain
 
         ' Created before RestoreWindowState so the MinimizeToSysTray setter has a manager to pass
         ' the restored value to.
-        mSysTray_Mgr = New MinToSysTrayMgr(Me, True)
+        mSysTray_Mgr = New MinToSysTrayMgr(Me, False)
 
         RestoreWindowState()
         chkKeepWindowOnTop.Checked = TopMost
@@ -177,13 +177,13 @@ Public Class frmMain
                 Select Case eventType
                     Case StationEventType.Added
                         AddStation(stn)
-                    Case StationEventType.Online
+                    Case StationEventType.LocalConnectionChanged
                         UpdateStationOnlineStatus(stn)
-                    Case StationEventType.Changed
+                    Case StationEventType.Updated
                         UpdateStationConfig(stn)
                     Case StationEventType.Removed
                         RemoveStation(stn)
-                    Case StationEventType.Heartbeat
+                    Case StationEventType.ReadStatusChanged
                         UpdateStationHeartbeat(stn)
                 End Select
             End If
