@@ -1,4 +1,5 @@
 Imports System.ServiceModel
+Imports System.ServiceModel.Configuration
 Imports GalaxyTrack_Core
 Imports GalaxyTrackHostLibrary
 Imports RenleTro.GalaxyTrack.Toter
@@ -12,6 +13,8 @@ Friend Module CoreHost
                                       "Line1|Assembly line 1|127.0.0.1|" & vbLf & "Dock2|Shipping dock 2|10.1.1.2|D2"
     Private DataAddress As String
     Private HostAddress As String
+    Private SharedSubscriber As IGalaxyTrackHostService
+    Private ReadOnly Relay As New EventRelay
 
     Private Sub EnsureStarted()
         SyncLock Stations
@@ -22,11 +25,14 @@ Friend Module CoreHost
             Dim dataHost As New ServiceHost(GetType(GalaxyTrackData))
             dataHost.AddServiceEndpoint(GetType(IGalaxyTrackData), New BasicHttpBinding(), DataAddress)
             dataHost.Open()
-            HostAddress = "net.tcp://127.0.0.1:" & StandIn.FreePort() & "/HostService"
+            ' At the address of the UI's client endpoint in the tests' App.config.
+            HostAddress = CType(System.Configuration.ConfigurationManager.GetSection("system.serviceModel/client"), ClientSection).Endpoints(0).Address.ToString()
             Dim hostServiceHost As New ServiceHost(GetType(GalaxyTrackHostService))
             hostServiceHost.AddServiceEndpoint(GetType(IGalaxyTrackHostService), New NetTcpBinding(SecurityMode.None), HostAddress)
             hostServiceHost.Open()
             ClearAmbientTransaction()
+            ' Opened before any other session comes and goes (see NewSession).
+            SharedSubscriber = NewSession(Relay)
         End SyncLock
     End Sub
 
@@ -55,18 +61,43 @@ Friend Module CoreHost
     ''' </summary>
     Friend Function Station() As IGalaxyTrackData
         EnsureStarted()
-        Return New ChannelFactory(Of IGalaxyTrackData)(New BasicHttpBinding(), New EndpointAddress(DataAddress)).CreateChannel()
+        ' A connection for each call: Mono's HTTP client, in the same process as the service, now and
+        ' then fails on a kept-alive connection.
+        Dim binding As New Channels.CustomBinding(New BasicHttpBinding())
+        binding.Elements.Find(Of Channels.HttpTransportBindingElement)().KeepAliveEnabled = False
+        Return New ChannelFactory(Of IGalaxyTrackData)(binding, New EndpointAddress(DataAddress)).CreateChannel()
     End Function
 
     ''' <summary>
-    ''' A subscriber of the host service that records the station events it gets.
+    ''' The host service's subscriber, its events recorded by Events. The tests share one session.
     ''' </summary>
     Friend Function Subscriber(ByVal Events As EventRecorder) As IGalaxyTrackHostService
         EnsureStarted()
-        Dim client As IGalaxyTrackHostService = New DuplexChannelFactory(Of IGalaxyTrackHostService)(New InstanceContext(Events), New NetTcpBinding(SecurityMode.None), New EndpointAddress(HostAddress)).CreateChannel()
-        client.Subscribe()
-        ClearAmbientTransaction()
-        Return client
+        ' Events that earlier calls caused may still be on their way: they go to no test.
+        Relay.Current = Nothing
+        Threading.Thread.Sleep(500)
+        Relay.Current = Events
+        Return SharedSubscriber
+    End Function
+
+    ''' <summary>
+    ''' A subscriber with a session of its own, through the UI's client endpoint. Mono's net.tcp listener,
+    ''' in the same process as its clients, now and then loses a new session after others have come and
+    ''' gone, and the client then waits without end: the wait is bounded by the endpoint's open timeout
+    ''' and the attempt is made again, as the UI does.
+    ''' </summary>
+    Friend Function NewSession(ByVal Callback As IGalaxyTrackHostServiceEvents) As IGalaxyTrackHostService
+        For attempt As Integer = 1 To 3
+            Dim factory As New DuplexChannelFactory(Of IGalaxyTrackHostService)(New InstanceContext(Callback), "GalaxyTrackHostService")
+            Dim client As IGalaxyTrackHostService = factory.CreateChannel()
+            Dim subscriber As New Threading.Thread(AddressOf client.Subscribe) With {.IsBackground = True}
+            subscriber.Start()
+            Dim answered As Boolean = subscriber.Join(factory.Endpoint.Binding.OpenTimeout)
+            ClearAmbientTransaction()
+            If answered Then Return client
+            factory.Abort()
+        Next
+        Throw New TimeoutException("The host service did not answer.")
     End Function
 
     ''' <summary>
@@ -81,6 +112,20 @@ Friend Module CoreHost
         Return Core.GetAllStations().Single(Function(s) s.StnMaster.Name = Name)
     End Function
 End Module
+
+''' <summary>
+''' Hands the shared session's events to the recorder of the test that runs.
+''' </summary>
+<CallbackBehavior(UseSynchronizationContext:=False)>
+Public Class EventRelay
+    Implements IGalaxyTrackHostServiceEvents
+
+    Public Property Current As EventRecorder
+
+    Public Sub StationChanged(ByVal EventType As StationEventType, ByVal Station As StationInfo) Implements IGalaxyTrackHostServiceEvents.StationChanged
+        If Current IsNot Nothing Then Current.StationChanged(EventType, Station)
+    End Sub
+End Class
 
 <CallbackBehavior(UseSynchronizationContext:=False)>
 Public Class EventRecorder

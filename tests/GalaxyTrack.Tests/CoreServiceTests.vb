@@ -202,7 +202,7 @@ Public Class CoreServiceTests
     Public Sub HostService_ListsStations_ReloadsThemWithEvents_AndSetsTheLogLevel()
         CoreHost.ResetStations()
         Dim events As New EventRecorder
-        Dim ui As IGalaxyTrackHostService = CoreHost.Subscriber(events)
+        Dim ui As IGalaxyTrackHostService = CoreHost.NewSession(events)
         Dim listed As List(Of StationInfo) = ui.GetAllStations()
         Assert.Equal({"Dock2", "Line1"}, listed.Select(Function(s) s.StnMaster.Name).OrderBy(Function(n) n))
         Assert.Equal("D2", listed.Single(Function(s) s.StnMaster.Name = "Dock2").StnMaster.StationAlias)
@@ -229,7 +229,7 @@ Public Class CoreServiceTests
     <Fact>
     Public Sub AClosedSubscriber_StopsNeitherStationCallsNorOtherSubscribers()
         CoreHost.ResetStations()
-        Dim gone As IGalaxyTrackHostService = CoreHost.Subscriber(New EventRecorder)
+        Dim gone As IGalaxyTrackHostService = CoreHost.NewSession(New EventRecorder)
         CType(gone, ICommunicationObject).Abort()
         Dim events As New EventRecorder
         CoreHost.Subscriber(events)

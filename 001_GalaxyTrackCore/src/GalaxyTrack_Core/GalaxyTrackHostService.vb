@@ -66,7 +66,7 @@ Public Class GalaxyTrackHostService
             For Each subscriber As IGalaxyTrackHostServiceEvents In subscribers
                 Try
                     subscriber.StationChanged(EventType, Station)
-                Catch ex As Exception When TypeOf ex Is System.ServiceModel.CommunicationException OrElse TypeOf ex Is ObjectDisposedException
+                Catch ex As Exception When TypeOf ex Is System.ServiceModel.CommunicationException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is IO.IOException
                     Dim msg As String = String.Format("Failed trying to update subscriber.  Adding channel to failedlist.  Reason: {0}:{1}", ex.GetType(), ex.StackTrace)
                     CoreDebug.GetTraceLogLevelCallback(RenleTro.Logger.LogLevel.Normal, msg)
                     unhandledSubscribers.Add(subscriber)

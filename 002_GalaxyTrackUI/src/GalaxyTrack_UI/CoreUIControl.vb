@@ -57,7 +57,19 @@ Public Class CoreUIControl
         Try
             factory = New DuplexChannelFactory(Of IGalaxyTrackHostService)(New InstanceContext(New CoreUICallbackHandler), mEndpointName)
             Dim host As IGalaxyTrackHostService = factory.CreateChannel()
-            host.Subscribe()
+            ' Mono's net.tcp client waits without end for a session that the service has lost (it does
+            ' not keep the open timeout), so Subscribe runs on a thread of its own, waited for that long.
+            Dim failure As Exception = Nothing
+            Dim subscriber As New Threading.Thread(Sub()
+                                                       Try
+                                                           host.Subscribe()
+                                                       Catch ex As Exception
+                                                           failure = ex
+                                                       End Try
+                                                   End Sub) With {.IsBackground = True}
+            subscriber.Start()
+            If Not subscriber.Join(factory.Endpoint.Binding.OpenTimeout) Then Throw New TimeoutException("The host service did not answer.")
+            If failure IsNot Nothing Then Throw failure
             mFactory = factory
             mHost = host
         Catch ex As Exception

@@ -26,6 +26,7 @@ Public Class StationConfiguration
     Const DEFAULT_SQLINTEGRATEDSECURITY As Boolean = True
     Const DEFAULT_SQLUSER As String = ""
     Const DEFAULT_SQLPASSWORD As String = ""
+    Const DEFAULT_OPTIONSCONNSTR As String = ""
 #End Region
 
 #Region "Editable Values"
@@ -59,6 +60,17 @@ Public Class StationConfiguration
     Public Property SQLUser As String
 
     Public Property SQLPassword As String
+
+    ''' <summary>
+    ''' The four connection strings of the Options dialog's Database page.
+    ''' </summary>
+    Public Property CabineTRACKDbConnStr As String
+
+    Public Property RFIDExportDbConnStr As String
+
+    Public Property SnapshotSrcConnStr As String
+
+    Public Property SnapshotDstConnStr As String
 
 #End Region
 
@@ -94,6 +106,11 @@ Public Class StationConfiguration
         Me.SQLIntegratedSecurity = DEFAULT_SQLINTEGRATEDSECURITY
         Me.SQLUser = DEFAULT_SQLUSER
         Me.SQLPassword = DEFAULT_SQLPASSWORD
+
+        Me.CabineTRACKDbConnStr = DEFAULT_OPTIONSCONNSTR
+        Me.RFIDExportDbConnStr = DEFAULT_OPTIONSCONNSTR
+        Me.SnapshotSrcConnStr = DEFAULT_OPTIONSCONNSTR
+        Me.SnapshotDstConnStr = DEFAULT_OPTIONSCONNSTR
 
     End Sub
 

@@ -176,7 +176,7 @@ Public Class frmMain
 
                 Select Case eventType
                     Case StationEventType.Added
-                        AddStation(stn)
+                        UpdateStationConfig(stn)
                     Case StationEventType.LocalConnectionChanged
                         UpdateStationOnlineStatus(stn)
                     Case StationEventType.Updated
@@ -440,6 +440,14 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuToolsForceDatabaseUpdate_Click(sender As System.Object, e As System.EventArgs) Handles ForceDatabaseUpdateToolStripMenuItem.Click
+
+        ' As after Edit Stations: the Core reloads its list and its events bring the changes.
+        If mCoreUIHandler IsNot Nothing Then
+            mCoreUIHandler.UpdateStationList()
+            For Each Stn As StationInfo In mCoreUIHandler.GetAllStations
+                UpdateStationConfig(Stn)
+            Next
+        End If
 
     End Sub
 

@@ -141,7 +141,15 @@ Public Class frmOptions
 
     ' Fills form data'
     Private Sub FillFormData()
-
+        ' The saved strings were tested before they were saved, so they count as tested.
+        CabineTRACKDbConnStr = App.Configuration.CabineTRACKDbConnStr
+        RFIDExportDbConnStr = App.Configuration.RFIDExportDbConnStr
+        SnapshotSrcConnStr = App.Configuration.SnapshotSrcConnStr
+        SnapshotDstConnStr = App.Configuration.SnapshotDstConnStr
+        txtCabineTRACKDbConnStr.Text = CabineTRACKDbConnStr
+        txtRFIDExportDbConnStr.Text = RFIDExportDbConnStr
+        txtSnapshotSrcConnStr.Text = SnapshotSrcConnStr
+        txtSnapshotDstConnStr.Text = SnapshotDstConnStr
     End Sub
 
 #Region "Options Retrieval and Saving"
@@ -186,7 +194,11 @@ Public Class frmOptions
     End Function
 
     Private Sub saveOptions()
-
+        App.Configuration.CabineTRACKDbConnStr = txtCabineTRACKDbConnStr.Text.Trim()
+        App.Configuration.RFIDExportDbConnStr = txtRFIDExportDbConnStr.Text.Trim()
+        App.Configuration.SnapshotSrcConnStr = txtSnapshotSrcConnStr.Text.Trim()
+        App.Configuration.SnapshotDstConnStr = txtSnapshotDstConnStr.Text.Trim()
+        App.Configuration.Write()
     End Sub
 
 #End Region
