@@ -12,7 +12,6 @@ Friend Module CoreHost
     Friend Const Stations As String = "[GalaxyTrack.Stations]" & vbLf & "Name|Description|IPAddress|Alias" & vbLf &
                                       "Line1|Assembly line 1|127.0.0.1|" & vbLf & "Dock2|Shipping dock 2|10.1.1.2|D2"
     Private DataAddress As String
-    Private HostAddress As String
     Private SharedSubscriber As IGalaxyTrackHostService
     Private ReadOnly Relay As New EventRelay
 
@@ -26,9 +25,9 @@ Friend Module CoreHost
             dataHost.AddServiceEndpoint(GetType(IGalaxyTrackData), New BasicHttpBinding(), DataAddress)
             dataHost.Open()
             ' At the address of the UI's client endpoint in the tests' App.config.
-            HostAddress = CType(System.Configuration.ConfigurationManager.GetSection("system.serviceModel/client"), ClientSection).Endpoints(0).Address.ToString()
+            Dim hostAddress As String = CType(System.Configuration.ConfigurationManager.GetSection("system.serviceModel/client"), ClientSection).Endpoints(0).Address.ToString()
             Dim hostServiceHost As New ServiceHost(GetType(GalaxyTrackHostService))
-            hostServiceHost.AddServiceEndpoint(GetType(IGalaxyTrackHostService), New NetTcpBinding(SecurityMode.None), HostAddress)
+            hostServiceHost.AddServiceEndpoint(GetType(IGalaxyTrackHostService), New NetTcpBinding(SecurityMode.None), hostAddress)
             hostServiceHost.Open()
             ClearAmbientTransaction()
             ' Opened before any other session comes and goes (see NewSession).

@@ -91,19 +91,19 @@ Friend Class DialogDriver
     Public ReadOnly Captions As New List(Of String)
 
     Public Function Expect(Of T As Windows.Forms.Form)(ByVal Act As Action(Of T)) As DialogDriver
-        Steps.Add(New KeyValuePair(Of Func(Of Windows.Forms.Form, Boolean), Action(Of Windows.Forms.Form))(
-            Function(f) TypeOf f Is T, Sub(f) Act(CType(f, T))))
-        Ticker.Start()
-        Return Me
+        Return AddStep(Function(f) TypeOf f Is T, Sub(f) Act(CType(f, T)))
     End Function
 
     Public Function ExpectMessageBox(ByVal Answer As Windows.Forms.DialogResult) As DialogDriver
-        Steps.Add(New KeyValuePair(Of Func(Of Windows.Forms.Form, Boolean), Action(Of Windows.Forms.Form))(
-            Function(f) f.GetType().Name.Contains("MessageBox"),
-            Sub(f)
-                Captions.Add(f.Text)
-                f.DialogResult = Answer
-            End Sub))
+        Return AddStep(Function(f) f.GetType().Name.Contains("MessageBox"),
+                       Sub(f)
+                           Captions.Add(f.Text)
+                           f.DialogResult = Answer
+                       End Sub)
+    End Function
+
+    Private Function AddStep(ByVal Match As Func(Of Windows.Forms.Form, Boolean), ByVal Act As Action(Of Windows.Forms.Form)) As DialogDriver
+        Steps.Add(New KeyValuePair(Of Func(Of Windows.Forms.Form, Boolean), Action(Of Windows.Forms.Form))(Match, Act))
         Ticker.Start()
         Return Me
     End Function
