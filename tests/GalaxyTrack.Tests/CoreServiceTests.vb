@@ -223,22 +223,31 @@ Public Class CoreServiceTests
         ui.SetLogLevel(3)
         Assert.Equal(RenleTro.Logger.LogLevel.Debug, RenleTro.Logger.Logger.DefaultLogger.Level)
         ui.SetLogLevel(2)
+        ' After Unsubscribe the session gets no more events, though it stays open.
         ui.Unsubscribe()
+        Assert.True(ui.UpdateStationList())
+        Assert.Empty(events.Drain())
     End Sub
 
     <Fact>
-    Public Sub AClosedSubscriber_StopsNeitherStationCallsNorOtherSubscribers()
+    Public Sub AClosedSubscriber_StopsNeitherStationCallsNorOtherSubscribers_AndIsDropped()
         CoreHost.ResetStations()
         Dim gone As IGalaxyTrackHostService = CoreHost.NewSession(New EventRecorder)
         CType(gone, ICommunicationObject).Abort()
         Dim events As New EventRecorder
         CoreHost.Subscriber(events)
         Dim station As IGalaxyTrackData = CoreHost.Station()
+        Dim failures As Func(Of Integer) = Function() Text.RegularExpressions.Regex.Matches(IO.File.ReadAllText(RenleTro.Logger.Logger.LogFile), "Failed trying to update subscriber").Count
+        Dim failedBefore As Integer = failures()
 
         Assert.Equal(ErrorCode.NoError, station.StationLogOn().ErrCode)
         events.WaitFor(StationEventType.LocalConnectionChanged, "Line1")
+        Assert.True(failures() > failedBefore)
+        ' The failed channel was dropped: it is not called, nor logged, again.
+        failedBefore = failures()
         Assert.Equal(ErrorCode.NoError, station.StationLogOff().ErrCode)
         events.WaitFor(StationEventType.LocalConnectionChanged, "Line1")
+        Assert.Equal(failedBefore, failures())
     End Sub
 
     <Fact>

@@ -105,7 +105,10 @@ Public Class GalaxyTrackHostService
     Private Shared Sub UnsubscribeFromEventsCallback(ByVal subscriber As IGalaxyTrackHostServiceEvents)
         SyncLock subscribers
             Try
-                subscribers.Remove(subscriber)
+                ' Under Mono each call hands out a new proxy of the session's callback channel, and a
+                ' proxy's Equals is false even for itself, so the entry is found by its session.
+                Dim index As Integer = subscribers.FindIndex(Function(s) CType(s, IContextChannel).SessionId = CType(subscriber, IContextChannel).SessionId)
+                If index >= 0 Then subscribers.RemoveAt(index)
             Catch ex As Exception
             End Try
         End SyncLock
