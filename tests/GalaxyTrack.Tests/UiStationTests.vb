@@ -55,23 +55,30 @@ Public Class UiStationTests
     End Sub
 
     <Fact>
-    Public Sub GridEvents_AddedTwiceKeepsOneRow_UpdatedRewritesTheRow_RemovedDropsIt()
+    Public Sub GridEvents_AddedTwiceKeepsOneRow_UpdatedRewritesTheRow_RemovedDropsIt_EvenInASmallWindow()
         UiHost.PrepareSettings()
         CoreHost.ResetStations()
+        App.Configuration.StationViewOrder = "Pack3,Line1"
         WhenConnected(
             Sub(form)
+                ' A window so small that the grid shows no whole row, and the current row moves or goes.
+                form.ClientSize = New Drawing.Size(form.ClientSize.Width, form.ClientSize.Height - form.dgvStationStatus.Height + 30)
+                UiHost.PumpUntil(Function() form.dgvStationStatus.DisplayedRowCount(False) = 0)
+                form.dgvStationStatus.CurrentCell = UiHost.Cell(form, "Line1", 0)
                 Dim callback As New CoreUICallbackHandler
                 Dim pack3 As New StationInfo(New StationMaster With {.Name = "Pack3", .Description = "Packing 3", .IPAddress = "10.1.1.3"})
                 callback.OnStationChanged(StationEventType.Added, pack3)
                 callback.OnStationChanged(StationEventType.Added, pack3)
-                UiHost.PumpUntil(Function() UiHost.RowNames(form).Contains("Pack3"))
+                UiHost.PumpUntil(Function() String.Join(",", UiHost.RowNames(form)) = "Pack3,Line1,Dock2")
                 pack3.StnMaster.Description = "Packing three"
                 callback.OnStationChanged(StationEventType.Updated, pack3)
                 UiHost.PumpUntil(Function() CStr(UiHost.Cell(form, "Pack3", 1).Value) = "Packing three")
                 Assert.Single(UiHost.RowNames(form), "Pack3")
+                form.dgvStationStatus.CurrentCell = UiHost.Cell(form, "Pack3", 0)
                 callback.OnStationChanged(StationEventType.Removed, pack3)
                 UiHost.PumpUntil(Function() Not UiHost.RowNames(form).Contains("Pack3"))
             End Sub)
+        App.Configuration.StationViewOrder = ""
     End Sub
 
     <Fact>

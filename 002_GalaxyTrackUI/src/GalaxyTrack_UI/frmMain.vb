@@ -269,6 +269,7 @@ Public Class frmMain
         Dim stnRow As DataGridViewRow = GetRowForStationIP(stn.IPAddress)
 
         If stnRow IsNot Nothing Then
+            dgvStationStatus.CurrentCell = Nothing
             dgvStationStatus.Rows.Remove(stnRow)
         End If
 
@@ -484,6 +485,9 @@ Public Class frmMain
         ' no row are skipped and do not take a slot.
         Dim viewOrderList As New List(Of String)(App.Configuration.StationViewOrder.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries))
         Dim insertIndex As Integer = 0
+        ' Under Mono, removing the current cell's row while the grid shows no whole row (a small
+        ' window) makes the grid scroll from row -1 and throw, so the current cell is let go first.
+        dgvStationStatus.CurrentCell = Nothing
 
         For rowInd As Integer = 0 To viewOrderList.Count - 1
             Dim stnName As String = viewOrderList.Item(rowInd)
