@@ -107,7 +107,8 @@ Public Class GalaxyTrackHostService
             Try
                 ' Under Mono each call hands out a new proxy of the session's callback channel, and a
                 ' proxy's Equals is false even for itself, so the entry is found by its session.
-                Dim index As Integer = subscribers.FindIndex(Function(s) CType(s, IContextChannel).SessionId = CType(subscriber, IContextChannel).SessionId)
+                Dim sessionId As String = CType(subscriber, IContextChannel).SessionId
+                Dim index As Integer = subscribers.FindIndex(Function(s) CType(s, IContextChannel).SessionId = sessionId)
                 If index >= 0 Then subscribers.RemoveAt(index)
             Catch ex As Exception
             End Try
