@@ -62,6 +62,12 @@ Public Class CoreServiceTests
         Assert.Equal(ErrorCode.NoError, station.StationLogOff().ErrCode)
         Assert.False(events.WaitFor(StationEventType.LocalConnectionChanged, "Line1").IsOnLine)
         Assert.False(CoreHost.Stn("Line1").IsOnLine)
+
+        ' A station configured by host name: the station manager finds it by that name.
+        CoreHost.ResetStations("[GalaxyTrack.Stations]" & vbLf & "Name|IPAddress" & vbLf & "Local|localhost")
+        Dim connectionChanged As [Delegate] = CType(GetType(GalaxyTrackData).GetField("ClientConnectionChangedEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), [Delegate])
+        connectionChanged.DynamicInvoke(New StationMaster With {.Name = "Local", .IPAddress = "localhost"}, True)
+        Assert.True(events.WaitFor(StationEventType.LocalConnectionChanged, "Local").IsOnLine)
     End Sub
 
     <Fact>

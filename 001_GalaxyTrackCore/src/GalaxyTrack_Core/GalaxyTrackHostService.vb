@@ -66,7 +66,7 @@ Public Class GalaxyTrackHostService
             For Each subscriber As IGalaxyTrackHostServiceEvents In subscribers
                 Try
                     subscriber.StationChanged(EventType, Station)
-                Catch ex As Exception When TypeOf ex Is System.ServiceModel.CommunicationException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is IO.IOException
+                Catch ex As Exception When TypeOf ex Is System.ServiceModel.CommunicationException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is IO.IOException OrElse TypeOf ex Is TimeoutException
                     Dim msg As String = String.Format("Failed trying to update subscriber.  Adding channel to failedlist.  Reason: {0}:{1}", ex.GetType(), ex.StackTrace)
                     CoreDebug.GetTraceLogLevelCallback(RenleTro.Logger.LogLevel.Normal, msg)
                     unhandledSubscribers.Add(subscriber)
@@ -94,9 +94,9 @@ Public Class GalaxyTrackHostService
 
     Private Sub SubscribeToEventsCallback(ByVal subscriber As IGalaxyTrackHostServiceEvents)
         SyncLock subscribers
-            ' A Nothing channel is skipped. Subscribing twice adds the channel twice, and Remove
-            ' drops only one entry.
-            If Not subscriber Is Nothing Then
+            ' A Nothing channel is skipped, and so is a session already subscribed: each proxy of a
+            ' session's callback channel is new, so the session is compared.
+            If Not subscriber Is Nothing AndAlso subscribers.FindIndex(Function(s) CType(s, IContextChannel).SessionId = CType(subscriber, IContextChannel).SessionId) < 0 Then
                 subscribers.Add(subscriber)
             End If
         End SyncLock

@@ -28,7 +28,9 @@ Public Class StationManager
 	''' </summary>
 	Public Function GetStationList() As List(Of StationInfo)
 		Dim RetList As List(Of StationInfo) = New List(Of StationInfo)
-		RetList.AddRange(mStnInfoList)
+		SyncLock (mStnInfoList)
+			RetList.AddRange(mStnInfoList)
+		End SyncLock
 		Return (RetList)
 	End Function
 
@@ -121,6 +123,7 @@ Public Class StationManager
 		RemoveHandler GalaxyTrackData.ClientStatusUpdate, AddressOf OnStationStatusUpdate
 		RemoveHandler GalaxyTrackData.ClientTransactionReceived, AddressOf OnStationTransactionReceived
 		RemoveHandler GalaxyTrackData.ClientConnectionChanged, AddressOf OnStationConnectionStatusChange
+		If mCheckForIdleStationsTimer IsNot Nothing Then mCheckForIdleStationsTimer.Dispose()
 
 		CloseAllStations()
 		RemoveAllStations()
@@ -138,11 +141,13 @@ Public Class StationManager
 
 			If StnMasterList.Count > 0 Then
 				mStnInfoList = New List(Of StationInfo)
-				For Each StnMaster As StationMaster In StnMasterList
-					Dim StnInfo As StationInfo = New StationInfo(StnMaster)
-					mStnInfoList.Add(StnInfo)
-					RaiseEvent StationChanged(StationEventType.Added, StnInfo)
-				Next
+				SyncLock (mStnInfoList)
+					For Each StnMaster As StationMaster In StnMasterList
+						Dim StnInfo As StationInfo = New StationInfo(StnMaster)
+						mStnInfoList.Add(StnInfo)
+						RaiseEvent StationChanged(StationEventType.Added, StnInfo)
+					Next
+				End SyncLock
 				Success = True
 			Else
 				Success = True	'Otherwise the station manager is stuck in initialization mode
@@ -250,6 +255,7 @@ Public Class StationManager
 	End Sub
 
 	Protected Function LookupStationByIPAddress(ByVal IPAdrs As String) As StationInfo
+		Dim HostOrAddress As String = IPAdrs
 		Try
 			Try
 				' Resolves the input to an IP string so that both host names and addresses compare
@@ -257,14 +263,15 @@ Public Class StationManager
 				IPAdrs = NetworkHelperMethods.GetHostIp(IPAdrs).ToString()
 			Catch ex As Exception
 				' If resolution fails, IPAddress.None is used and matches only a station
-				' configured with that address.
+				' configured with that address or with the name given.
 				IPAdrs = IPAddress.None.ToString()
 			End Try
 
-			' Returning inside SyncLock releases the lock.
+			' Returning inside SyncLock releases the lock. A station configured by host name is
+			' found by that name.
 			SyncLock (mStnInfoList)
 				For Each Stn In mStnInfoList
-					If Stn.StnMaster.IPAddress = IPAdrs Then
+					If Stn.StnMaster.IPAddress = IPAdrs OrElse Stn.StnMaster.IPAddress = HostOrAddress Then
 						Return (Stn)
 					End If
 				Next
