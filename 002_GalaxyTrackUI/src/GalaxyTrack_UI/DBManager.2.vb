@@ -66,12 +66,12 @@ Namespace GalaxyTRACK_UI
         End Function
 
         <MethodImpl(MethodImplOptions.Synchronized)> _
-        Private Function AddStation(ByVal stnInfo As StationConfig) As Boolean
+        Private Function AddStation(ByVal SeqNum As Integer, ByVal stnInfo As StationConfig) As Boolean
             Try
                 Using conn As SqlConnection = GetConnection(m_connstring)
                     Dim cmd As SqlCommand = GetCommand(StoredProcedures.SP_INS_STATION_NAME, conn)
-                    ' This parameter is always 1 and goes in ahead of the four station fields.
-                    cmd.Parameters.Add(New SqlParameter("Rec_sequence", 1))
+                    ' The sequence number goes in ahead of the four station fields.
+                    cmd.Parameters.Add(New SqlParameter("Rec_sequence", SeqNum))
                     Dim params As SqlParameter() = MapStationParameters(stnInfo)
                     AddParameters(cmd.Parameters, params)
                     OpenConnection(conn)
@@ -163,7 +163,7 @@ Namespace GalaxyTRACK_UI
         Public Function AddStation(ByVal StnInfo As StationConfig, ByVal SeqNum As Integer) As Boolean
             ' Success and failure come straight from the private overload, so False means either a
             ' logged exception or a row count other than one.
-            If Not AddStation(StnInfo) Then
+            If Not AddStation(SeqNum, StnInfo) Then
                 Return False
             End If
             Return True

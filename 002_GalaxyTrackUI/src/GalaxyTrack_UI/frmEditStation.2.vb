@@ -57,12 +57,13 @@ Public Class frmEditStation
             Me.pnlAliasName.Enabled = False
             Me.cbEnableStationAlias.Checked = False
         Else
-            ' Setting Checked raises CheckedChanged, which already builds a validator. The one
-            ' built below replaces it without the ControlValidated handler.
-            Me.cbEnableStationAlias.Checked = True
-            Me.pnlAliasName.Enabled = True
+            ' The validator is built before Checked is set, so CheckedChanged keeps it rather than
+            ' building a second one.
             m_aliasNameValidator = New RenleTro.Windows.Forms.FormValidator
             m_aliasNameValidator.Items.AddText(Me.txtStationAliasName, StnConfigForValidation.StationAlias, "Station Name", False)
+            AddHandler m_aliasNameValidator.ControlValidated, AddressOf ControlValidated
+            Me.cbEnableStationAlias.Checked = True
+            Me.pnlAliasName.Enabled = True
         End If
     End Sub
 
@@ -91,7 +92,7 @@ Public Class frmEditStation
                 ' Skips the entry with the same ID, so an edited station does not clash with its
                 ' own stored address.
                 If String.Compare(strNewName, s.Name, True) <> 0 AndAlso String.Compare(strNewAddress, s.IPAddress, True) = 0 Then
-                    Dim ans As DialogResult = MessageBox.Show(String.Format("There is already an existing Station with the ip address {0} which is assigned to Station {1}.", strNewAddress, strNewName), "Station Name Already Used", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Dim ans As DialogResult = MessageBox.Show(String.Format("There is already an existing Station with the ip address {0} which is assigned to Station {1}.", strNewAddress, s.Name), "Station Name Already Used", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return False
                 End If
             Next

@@ -120,11 +120,8 @@ Public Class frmEditStation
             Me.pnlAliasName.Enabled = False
             Me.cbEnableStationAlias.Checked = False
         Else
-            ' Checking the box raises CheckedChanged, which builds an alias validator from the
-            ' current text. The lines below replace it with one seeded from the stored alias.
-            Me.cbEnableStationAlias.Checked = True
-            Me.pnlAliasName.Enabled = True
-
+            ' The alias validator is seeded from the stored alias before the box is checked, so
+            ' CheckedChanged keeps it rather than building a second one.
             Me._AliasFormValidator = New Windows.Forms.FormValidator()
 
             'Register controls
@@ -132,6 +129,10 @@ Public Class frmEditStation
                 Me.txtStationAliasName, _
                 stn.StationAlias, _
                 MiscHelper.ValidCharacters, True)
+            AddHandler Me._AliasFormValidator.ControlValidated, AddressOf Me.FormValidator_ControlValidated
+
+            Me.cbEnableStationAlias.Checked = True
+            Me.pnlAliasName.Enabled = True
         End If
     End Sub
 
@@ -156,7 +157,7 @@ Public Class frmEditStation
                 ' IP address does not clash with itself. An empty IP address skips this check
                 ' entirely.
                 If (stationName <> stn.Name AndAlso ipAddress = stn.IPAddress) Then
-                    MessageBox.Show(String.Format("IP Address {0} already exists for a different station, {1}", ipAddress, stationName), "Station", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    MessageBox.Show(String.Format("IP Address {0} already exists for a different station, {1}", ipAddress, stn.Name), "Station", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Return False
                 End If
             Next

@@ -188,7 +188,7 @@ Public Class frmMain
                 End Select
             End If
         Catch ex As Exception
-
+            AppLogger.LogMsg(LogLevel.Error, "frmMain.StationStatusChanged: {0}", ex)
         End Try
 
     End Sub

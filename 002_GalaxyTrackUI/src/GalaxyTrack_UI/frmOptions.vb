@@ -299,8 +299,9 @@ Public Class frmOptions
             ' the general Exception handler, not the SmtpException one.
             Using oMsg As New MailMessage(sFromAddress, sToAddress, sSubject, sBody)
                 ' The logged-on Windows account's credentials are sent to the server.
-                Dim oSMTP As New SmtpClient(sSMTPServerName) With {.UseDefaultCredentials = True}
-                oSMTP.Send(oMsg)
+                Using oSMTP As New SmtpClient(sSMTPServerName) With {.UseDefaultCredentials = True}
+                    oSMTP.Send(oMsg)
+                End Using
             End Using
 
             ' Inform user
