@@ -94,9 +94,8 @@ Public Class GalaxyTrackHostService
 
     Private Sub SubscribeToEventsCallback(ByVal subscriber As IGalaxyTrackHostServiceEvents)
         SyncLock subscribers
-            ' A Nothing channel is skipped, and so is a session already subscribed: each proxy of a
-            ' session's callback channel is new, so the session is compared.
-            If Not subscriber Is Nothing AndAlso subscribers.FindIndex(Function(s) CType(s, IContextChannel).SessionId = CType(subscriber, IContextChannel).SessionId) < 0 Then
+            ' A Nothing channel is skipped, and so is a session already subscribed.
+            If Not subscriber Is Nothing AndAlso IndexOfSession(subscriber) < 0 Then
                 subscribers.Add(subscriber)
             End If
         End SyncLock
@@ -105,16 +104,21 @@ Public Class GalaxyTrackHostService
     Private Shared Sub UnsubscribeFromEventsCallback(ByVal subscriber As IGalaxyTrackHostServiceEvents)
         SyncLock subscribers
             Try
-                ' Under Mono each call hands out a new proxy of the session's callback channel, and a
-                ' proxy's Equals is false even for itself, so the entry is found by its session.
-                Dim sessionId As String = CType(subscriber, IContextChannel).SessionId
-                Dim index As Integer = subscribers.FindIndex(Function(s) CType(s, IContextChannel).SessionId = sessionId)
+                Dim index As Integer = IndexOfSession(subscriber)
                 If index >= 0 Then subscribers.RemoveAt(index)
             Catch ex As Exception
             End Try
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' Under Mono each call hands out a new proxy of the session's callback channel, and a proxy's
+    ''' Equals is false even for itself, so an entry is found by its session.
+    ''' </summary>
+    Private Shared Function IndexOfSession(ByVal subscriber As IGalaxyTrackHostServiceEvents) As Integer
+        Dim sessionId As String = CType(subscriber, IContextChannel).SessionId
+        Return subscribers.FindIndex(Function(s) CType(s, IContextChannel).SessionId = sessionId)
+    End Function
 
 End Class
 End Namespace
