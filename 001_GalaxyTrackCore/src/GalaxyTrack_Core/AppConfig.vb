@@ -103,8 +103,8 @@ Public Class AppConfig
     Protected Overrides Function OnCreateDefaultProvider(sectionName As String, configData As Object) As Westwind.Utilities.Configuration.IConfigurationProvider
         ' The settings file lives in this folder, so it must exist before the provider reads or
         ' writes it. CreateDirectory also creates the missing company and product parent folders.
-        If Not IO.Directory.Exists(App2.AppDataPath.GetDataFolder()) Then
-            Dim di As IO.DirectoryInfo = IO.Directory.CreateDirectory(App2.AppDataPath.GetDataFolder())
+        If Not IO.Directory.Exists(AppSupport.AppDataPath.GetDataFolder()) Then
+            IO.Directory.CreateDirectory(AppSupport.AppDataPath.GetDataFolder())
         End If
         ' The type argument tells the provider to serialize this class.
         Dim _config As New Westwind.Utilities.Configuration.ConfigurationFileConfigurationProvider(Of AppConfig)
@@ -113,7 +113,7 @@ Public Class AppConfig
 
         'Optionally specify a different configuration file location
         'By default the configuration class name is used
-        _config.ConfigurationFile = IO.Path.Combine(App2.AppDataPath.GetDataFolder(), My.Resources.ConfigFile)
+        _config.ConfigurationFile = IO.Path.Combine(AppSupport.AppDataPath.GetDataFolder(), My.Resources.ConfigFile)
 
         ' Values written to the file are encrypted with this key. Changing it leaves values
         ' already stored unreadable.

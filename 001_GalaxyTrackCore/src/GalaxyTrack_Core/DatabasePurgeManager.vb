@@ -95,7 +95,7 @@ Public Class DatabasePurgeManager
 
         Dim purgeTime As Date
 
-        Using dbConn As SqlConnection = New SqlConnection(App2.AppDataPath.GetGalaxyConnectionString())
+        Using dbConn As SqlConnection = New SqlConnection(AppSupport.AppDataPath.GetGalaxyConnectionString())
             For Each kvp As KeyValuePair(Of String, Integer) In m_PurgeDates
                 ' The cutoff is UTC. With 30 days, rows older than UtcNow minus 30 days are
                 ' deleted.

@@ -6,7 +6,7 @@ Imports RenleTro
 Imports RenleTro.GalaxyTrack
 Imports RenleTro.Logger
 Imports GalaxyTrackHostLibrary
-Imports App2
+Imports AppSupport
 
 Namespace GalaxyTrack_Core
 ''' <summary>

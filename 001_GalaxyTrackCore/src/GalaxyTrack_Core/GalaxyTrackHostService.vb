@@ -1,6 +1,6 @@
 Imports System.ServiceModel
 Imports GalaxyTrackHostLibrary
-Imports App2
+Imports AppSupport
 
 Namespace GalaxyTrack_Core
 ''' <summary>

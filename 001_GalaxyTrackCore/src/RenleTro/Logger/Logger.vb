@@ -19,7 +19,7 @@ End Enum
 ''' process's default logger writes to LogFile in the data folder.
 ''' </summary>
 Public Class Logger
-    Public Shared Property LogFile As String = IO.Path.Combine(App2.AppDataPath.GetDataFolder(), My.Application.Info.AssemblyName & ".log")
+    Public Shared Property LogFile As String = IO.Path.Combine(AppSupport.AppDataPath.GetDataFolder(), My.Application.Info.AssemblyName & ".log")
     Public Shared ReadOnly Property DefaultLogger As New Logger(LogLevel.Info)
     Private Shared ReadOnly FileLock As New Object
 

@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Namespace App2
+Namespace AppSupport
 Module AppDataPath
     Public Function GetDataFolder() As String
         ' The Static local keeps the path across calls, so it is built only once per process.
@@ -18,7 +18,7 @@ Module AppDataPath
     ''' Reading App.Configuration makes sure the settings are loaded before they are used here.
     ''' </summary>
     Friend Function GetGalaxyConnectionString() As String
-        Return CSQLConnectionString(GalaxyTrack_Core.App.Configuration.SQLDataSource, _
+        Return BuildConnectionString(GalaxyTrack_Core.App.Configuration.SQLDataSource, _
                                     GalaxyTrack_Core.App.Configuration.SQLInitialCatalog, _
                                     GalaxyTrack_Core.App.Configuration.SQLIntegratedSecurity, _
                                     GalaxyTrack_Core.App.Configuration.SQLUser, _
@@ -26,14 +26,14 @@ Module AppDataPath
     End Function
 
     Friend Function GetToterConnectionString() As String
-        Return CSQLConnectionString(GalaxyTrack_Core.App.Configuration.ToterDataSource, _
+        Return BuildConnectionString(GalaxyTrack_Core.App.Configuration.ToterDataSource, _
                                     GalaxyTrack_Core.App.Configuration.ToterInitialCatalog, _
                                     GalaxyTrack_Core.App.Configuration.ToterIntegratedSecurity, _
                                     GalaxyTrack_Core.App.Configuration.ToterUser, _
                                     GalaxyTrack_Core.App.Configuration.ToterPassword)
     End Function
 
-    Private Function CSQLConnectionString(DataSource As String, _
+    Private Function BuildConnectionString(DataSource As String, _
                                         InitialCatalog As String, _
                                         IntegratedSecurity As Boolean, _
                                         SQLUser As String, _
@@ -42,7 +42,7 @@ Module AppDataPath
             {.DataSource = DataSource}
         ' Connections are tagged with this name, which SQL Server reports as the client program
         ' name.
-        builder.ApplicationName = CType(My.Resources.ApplicationName, String)
+        builder.ApplicationName = My.Resources.ApplicationName
         builder.InitialCatalog = InitialCatalog
         ' Under integrated security no user ID or password is written, so any stored credentials
         ' are left out.
