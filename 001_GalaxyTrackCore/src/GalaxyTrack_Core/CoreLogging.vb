@@ -23,12 +23,6 @@ Public Module CoreLogger
     End Sub
 End Module
 
-Public Module CoreDebug
-    Public Sub GetTraceLogLevelCallback(ByVal Level As LogLevel, ByVal Fmt As String, ByVal ParamArray Args() As Object)
-        Logger.Log(Level, Fmt, Args)
-    End Sub
-End Module
-
 Public Module BuildInfo
     Public ReadOnly Property VersionText As String
         Get
@@ -39,13 +33,5 @@ End Module
 
 Public Module CoreResources
     Public Const RTS_Core_StationConfigChanged As String = "Station Status Update"
-End Module
-End Namespace
-
-Namespace GalaxyTrack_Core.HostLibrary.Logging
-Public Module log
-    Public Sub Log(ByVal Level As LogLevel, ByVal Fmt As String, ByVal ParamArray Args() As Object)
-        Logger.Log(Level, Fmt, Args)
-    End Sub
 End Module
 End Namespace

@@ -1,4 +1,4 @@
-Imports RenleTro
+Imports RenleTro.Logger
 
 Namespace GalaxyTrack_Core
 ''' <summary>
@@ -49,7 +49,7 @@ Public Class DBManager
         Catch ex As Exception
             ' This is raised for every exception, not only connection faults; a bad column or
             ' conversion also triggers it.
-            Logger.WriteToLog(Logger.LogLevel.Error, "GetStationList:  {0}", ex)
+            Logger.Log(LogLevel.Error, "GetStationList:  {0}", ex)
             OnNotifyDBComponentsOfLostConnection()
         End Try
         ' On failure this still returns a list, holding whatever rows were read before the error.
@@ -73,7 +73,7 @@ Public Class DBManager
                 End Using
             End Using
         Catch ex As Exception
-            Logger.WriteToLog(Logger.LogLevel.Error, "LogEvent:  {0}", ex)
+            Logger.Log(LogLevel.Error, "LogEvent:  {0}", ex)
             OnNotifyDBComponentsOfLostConnection()
         End Try
         Return False
@@ -95,7 +95,7 @@ Public Class DBManager
                 End Using
             End Using
         Catch ex As Exception
-            Logger.WriteToLog(Logger.LogLevel.Error, "UpdateStation:  {0}", ex)
+            Logger.Log(LogLevel.Error, "UpdateStation:  {0}", ex)
             OnNotifyDBComponentsOfLostConnection()
         End Try
         Return False
@@ -122,7 +122,7 @@ Public Class DBManager
                 End Using
             End Using
         Catch ex As Exception
-            Logger.WriteToLog(Logger.LogLevel.Error, "DeleteStation:  {0}", ex)
+            Logger.Log(LogLevel.Error, "DeleteStation:  {0}", ex)
             OnNotifyDBComponentsOfLostConnection()
         End Try
         Return False
@@ -186,7 +186,7 @@ Public Class DBManager
             ' failure.
             Return (UnpostedList Is Nothing) = False And UnpostedList.Count > 0
         Catch ex As Exception
-            Logger.WriteToLog(Logger.LogLevel.Error, "GetUnpostedTagObservations:  {0}", ex)
+            Logger.Log(LogLevel.Error, "GetUnpostedTagObservations:  {0}", ex)
             Me.OnNotifyDBComponentsOfLostConnection()
         End Try
         Return False
@@ -226,7 +226,7 @@ Public Class DBManager
             ' both return False.
             Return (TagObs Is Nothing) = False
         Catch ex As Exception
-            Logger.WriteToLog(Logger.LogLevel.Error, "GetUnpostedTagObservations:  {0}", ex)
+            Logger.Log(LogLevel.Error, "GetUnpostedTagObservations:  {0}", ex)
             Me.OnNotifyDBComponentsOfLostConnection()
         End Try
         Return False
@@ -245,7 +245,7 @@ Public Class DBManager
                 End Using
             End Using
         Catch ex As Exception
-            Logger.WriteToLog(Logger.LogLevel.Error, "UpdateTagObservationPostDate:  {0}", ex)
+            Logger.Log(LogLevel.Error, "UpdateTagObservationPostDate:  {0}", ex)
             Me.OnNotifyDBComponentsOfLostConnection()
         End Try
         Return False
@@ -268,7 +268,7 @@ Public Class DBManager
                 End Using
             End Using
         Catch ex As Exception
-            Logger.WriteToLog(Logger.LogLevel.Error, "AddNewStation:  {0}", ex)
+            Logger.Log(LogLevel.Error, "AddNewStation:  {0}", ex)
             OnNotifyDBComponentsOfLostConnection()
         End Try
         Return False
@@ -302,7 +302,7 @@ Public Class DBManager
         Catch ex As Exception
             ' Failures here are logged and swallowed, so diagnostic logging never interrupts the
             ' calling operation.
-            Logger.WriteToLog(Logger.LogLevel.Error, String.Format("Error encountered while trying to save SQLCommand log:  {0}", ex))
+            Logger.Log(LogLevel.Error, String.Format("Error encountered while trying to save SQLCommand log:  {0}", ex))
         End Try
     End Sub
 #End Region

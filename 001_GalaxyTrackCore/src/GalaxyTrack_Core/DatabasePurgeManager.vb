@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Threading
 Imports System.Timers
-Imports GalaxyTrack_Core.HostLibrary.Logging
+Imports RenleTro.Logger
 Imports GalaxyTrack_Core
 Imports RenleTro.Threading
 Imports System.Data.Common
@@ -55,7 +55,7 @@ Public Class DatabasePurgeManager
 
 
     Protected Sub InitManager()
-        log.Log(RenleTro.Logger.LogLevel.Info, "{0} Starting.", Name)
+        Logger.Log(LogLevel.Info, "{0} Starting.", Name)
 
         RefreshConfig()
 
@@ -69,7 +69,7 @@ Public Class DatabasePurgeManager
     End Sub
 
     Protected Sub ShutdownManager()
-        log.Log(RenleTro.Logger.LogLevel.Info, "{0} Shutting Down.", Name)
+        Logger.Log(LogLevel.Info, "{0} Shutting Down.", Name)
         Dim temp As Boolean = m_ReadyPurgeCheck.Reset()
     End Sub
 
@@ -178,15 +178,15 @@ Public Class DatabasePurgeManager
                 t.Commit()
                 complete = True
             Catch ex As Exception
-                log.Log(RenleTro.Logger.LogLevel.Error, "{0}", ex)
+                Logger.Log(LogLevel.Error, "{0}", ex)
                 Try
                     t.Rollback()
                 Catch ex2 As Exception
-                    log.Log(RenleTro.Logger.LogLevel.Error, "{0}", ex2)
+                    Logger.Log(LogLevel.Error, "{0}", ex2)
                 End Try
             End Try
         Catch ex As Exception
-            log.Log(RenleTro.Logger.LogLevel.Error, "{0}", ex)
+            Logger.Log(LogLevel.Error, "{0}", ex)
         Finally
             ' The connection is always closed here, so the next table in PerformPurge reopens it
             ' through the Closed check above.

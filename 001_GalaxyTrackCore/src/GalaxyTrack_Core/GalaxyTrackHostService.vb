@@ -38,11 +38,11 @@ Public Class GalaxyTrackHostService
         End If
     End Sub
     Public Sub Subscribe() Implements IGalaxyTrackHostService.Subscribe
-        CoreDebug.GetTraceLogLevelCallback(RenleTro.Logger.LogLevel.Info, "Adding subscriber: {0}", OperationContext.Current.SessionId)
+        CoreLogger.Write(RenleTro.Logger.LogLevel.Info, "Adding subscriber: {0}", OperationContext.Current.SessionId)
         SubscribeToEventsCallback(OperationContext.Current.GetCallbackChannel(Of IGalaxyTrackHostServiceEvents))
     End Sub
     Public Sub Unsubscribe() Implements IGalaxyTrackHostService.Unsubscribe
-        CoreDebug.GetTraceLogLevelCallback(RenleTro.Logger.LogLevel.Info, "Unsubscribing subscriber: {0}", OperationContext.Current.SessionId)
+        CoreLogger.Write(RenleTro.Logger.LogLevel.Info, "Unsubscribing subscriber: {0}", OperationContext.Current.SessionId)
         UnsubscribeFromEventsCallback(OperationContext.Current.GetCallbackChannel(Of IGalaxyTrackHostServiceEvents))
     End Sub
 
@@ -68,7 +68,7 @@ Public Class GalaxyTrackHostService
                     subscriber.StationChanged(EventType, Station)
                 Catch ex As Exception When TypeOf ex Is System.ServiceModel.CommunicationException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is IO.IOException OrElse TypeOf ex Is TimeoutException
                     Dim msg As String = String.Format("Failed trying to update subscriber.  Adding channel to failedlist.  Reason: {0}:{1}", ex.GetType(), ex.StackTrace)
-                    CoreDebug.GetTraceLogLevelCallback(RenleTro.Logger.LogLevel.Normal, msg)
+                    CoreLogger.Write(RenleTro.Logger.LogLevel.Normal, msg)
                     unhandledSubscribers.Add(subscriber)
                 End Try
             Next

@@ -66,10 +66,4 @@ Public Class Logger
         DefaultLogger.Write(Level, Fmt, Args)
     End Sub
 End Class
-
-Public Module LoggerFunctions
-    Public Sub WriteToLog(ByVal Level As LogLevel, ByVal Fmt As String, ByVal ParamArray Args() As Object)
-        Logger.Log(Level, Fmt, Args)
-    End Sub
-End Module
 End Namespace
