@@ -70,7 +70,7 @@ Public Class DatabasePurgeManager
 
     Protected Sub ShutdownManager()
         Logger.Log(LogLevel.Info, "{0} Shutting Down.", Name)
-        Dim temp As Boolean = m_ReadyPurgeCheck.Reset()
+        m_ReadyPurgeCheck.Reset()
     End Sub
 
     Private Sub RefreshConfig()
@@ -89,7 +89,7 @@ Public Class DatabasePurgeManager
     End Sub
 
     Private Sub PerformPurge()
-        Dim DbHasThreadLock As Boolean = m_ReadyPurgeCheck.WaitOne()
+        m_ReadyPurgeCheck.WaitOne()
 
         m_DatabasePurgeInProgress = True
 
@@ -99,7 +99,7 @@ Public Class DatabasePurgeManager
             For Each kvp As KeyValuePair(Of String, Integer) In m_PurgeDates
                 ' The cutoff is UTC. With 30 days, rows older than UtcNow minus 30 days are
                 ' deleted.
-                Dim purged As Boolean = PurgeTable(dbConn, kvp.Key, 1000, Date.UtcNow.AddDays(-kvp.Value))
+                PurgeTable(dbConn, kvp.Key, 1000, Date.UtcNow.AddDays(-kvp.Value))
             Next
         End Using
 
@@ -122,7 +122,7 @@ Public Class DatabasePurgeManager
 
         m_PurgeTimer.Enabled = True
 
-        Dim temp As Boolean = m_ReadyPurgeCheck.Set()
+        m_ReadyPurgeCheck.Set()
         m_DatabasePurgeInProgress = False
 
     End Sub
@@ -130,7 +130,7 @@ Public Class DatabasePurgeManager
     Private Sub PurgeTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
         ' This handler runs on a timer thread and only signals, so the purge itself runs on the
         ' manager thread.
-        Dim temp As Boolean = m_PerformImmediatePurge.Set()
+        m_PerformImmediatePurge.Set()
     End Sub
 
     Public Shared Function PurgeTable(Source As IDbConnection, DeleteSqlCmd As String, BatchCount As Integer, PurgeDate As Date) As Boolean
@@ -140,26 +140,26 @@ Public Class DatabasePurgeManager
                 Source.Open()
             End If
 
-            Dim deleteParams As IDbCommand = Source.CreateCommand()
-            deleteParams.CommandText = DeleteSqlCmd
+            Dim deleteCmd As IDbCommand = Source.CreateCommand()
+            deleteCmd.CommandText = DeleteSqlCmd
 
-            Dim pBatchCnt As IDbDataParameter = deleteParams.CreateParameter()
+            Dim pBatchCnt As IDbDataParameter = deleteCmd.CreateParameter()
             pBatchCnt.ParameterName = "@batch"
             pBatchCnt.Value = BatchCount
 
-            Dim pPurgeDate As IDbDataParameter = deleteParams.CreateParameter()
+            Dim pPurgeDate As IDbDataParameter = deleteCmd.CreateParameter()
             pPurgeDate.ParameterName = "@purgeDate"
             pPurgeDate.DbType = DbType.DateTime
             pPurgeDate.Value = PurgeDate
 
-            Dim pRowCnt As IDbDataParameter = deleteParams.CreateParameter()
+            Dim pRowCnt As IDbDataParameter = deleteCmd.CreateParameter()
             pRowCnt.ParameterName = "@rowCnt"
             pRowCnt.Direction = ParameterDirection.Output
             pRowCnt.Value = BatchCount
 
-            deleteParams.Parameters.Add(pBatchCnt)
-            deleteParams.Parameters.Add(pPurgeDate)
-            deleteParams.Parameters.Add(pRowCnt)
+            deleteCmd.Parameters.Add(pBatchCnt)
+            deleteCmd.Parameters.Add(pPurgeDate)
+            deleteCmd.Parameters.Add(pRowCnt)
 
             Dim lastCount As Integer = BatchCount
 
@@ -167,13 +167,13 @@ Public Class DatabasePurgeManager
 
             Try
 
-                deleteParams.Transaction = t
+                deleteCmd.Transaction = t
                 ' Each pass deletes at most BatchCount rows, and the loop stops at the first
                 ' shorter batch, which means no older rows remain. All batches share one
                 ' transaction, so any failure rolls back every batch for this table.
                 While (BatchCount = lastCount)
-                    deleteParams.ExecuteNonQuery()
-                    lastCount = CInt(CType(deleteParams.Parameters("@rowCnt"), IDbDataParameter).Value)
+                    deleteCmd.ExecuteNonQuery()
+                    lastCount = CInt(CType(deleteCmd.Parameters("@rowCnt"), IDbDataParameter).Value)
                 End While
                 t.Commit()
                 complete = True

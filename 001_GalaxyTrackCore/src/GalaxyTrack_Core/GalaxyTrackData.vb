@@ -67,8 +67,8 @@ Public Class GalaxyTrackData
                         Using sqlComm As SqlCommand = dbSql.CreateCommand
                             sqlComm.CommandText = "spGalaxyTrackSerialNumberIsDuplicate"
                             sqlComm.CommandType = CommandType.StoredProcedure
-                            Dim SNParam As SqlParameter = sqlComm.Parameters.AddWithValue("@SerialNumber", SerialNumber)
-                            Dim SNCustomerNbr As SqlParameter = sqlComm.Parameters.AddWithValue("@CustomerNbr", CustomerNbr)
+                            sqlComm.Parameters.AddWithValue("@SerialNumber", SerialNumber)
+                            sqlComm.Parameters.AddWithValue("@CustomerNbr", CustomerNbr)
                             Dim result As Integer = CInt(sqlComm.ExecuteScalar())
                             ' Any nonzero result from the procedure counts as a duplicate.
                             IsDuplicate = (result <> 0)
@@ -231,8 +231,8 @@ Public Class GalaxyTrackData
             Using sqlComm As SqlCommand = dbSql.CreateCommand
                 sqlComm.CommandText = "spGalacyTrackGetLastSalesOrder"
                 sqlComm.CommandType = CommandType.StoredProcedure
-                Dim prmShopOrder As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@ShopOrderNbr", ShopOrder, 50, True))
-                Dim prmSalesOrder As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@NewSalesOrderNumber", NewSalesOrderNumber, 50, True))
+                sqlComm.Parameters.Add(CreateSqlParameter("@ShopOrderNbr", ShopOrder, 50, True))
+                sqlComm.Parameters.Add(CreateSqlParameter("@NewSalesOrderNumber", NewSalesOrderNumber, 50, True))
 
                 LastSuffix = CLng(sqlComm.ExecuteScalar())
                 If LastSuffix > 0 Then
@@ -372,8 +372,8 @@ Public Class GalaxyTrackData
             Using sqlComm As SqlCommand = cn.CreateCommand
                 sqlComm.CommandText = "spGalaxyTrackInsertTagObservationDetail"
                 sqlComm.CommandType = CommandType.StoredProcedure
-                Dim TimestampParam As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@Timestamp", TagObs.Timestamp, True))
-                Dim TagNumberParam As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@TagNumber", TagObs.TagNumber, 50, True))
+                sqlComm.Parameters.Add(CreateSqlParameter("@Timestamp", TagObs.Timestamp, True))
+                sqlComm.Parameters.Add(CreateSqlParameter("@TagNumber", TagObs.TagNumber, 50, True))
 
                 If TagObs.SerialTag IsNot Nothing Then
                     ' CUShort accepts 0 to 65535. A larger serial number throws OverflowException,
@@ -381,31 +381,31 @@ Public Class GalaxyTrackData
                     sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumber", CUShort(TagObs.SerialTag.SerialNumber)))
                     ' A plain SerialTag has no first order number, so it is sent as DBNull.
                     sqlComm.Parameters.AddWithValue("@SerialNumberOrderNumber1", DBNull.Value)
-                    Dim snOrderNumber2 As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberOrderNumber2", TagObs.SerialTag.OrderNumber, 50, True))
-                    Dim snLotNumber As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberOrderLotNumber", TagObs.SerialTag.LotNumber))
-                    Dim snCustomerNumber As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberCustomerNumber", TagObs.SerialTag.CustomerNumber, 50, True))
+                    sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberOrderNumber2", TagObs.SerialTag.OrderNumber, 50, True))
+                    sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberOrderLotNumber", TagObs.SerialTag.LotNumber))
+                    sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberCustomerNumber", TagObs.SerialTag.CustomerNumber, 50, True))
                 ElseIf TagObs.ExtendedSerialTag IsNot Nothing Then
-                    Dim snSerialNumber As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumber", CUShort(TagObs.ExtendedSerialTag.SerialNumber)))
-                    Dim snOrderNumber1 As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberOrderNumber1", TagObs.ExtendedSerialTag.OrderNumber1))
-                    Dim snOrderNumber2 As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberOrderNumber2", TagObs.ExtendedSerialTag.OrderNumber2, 50, True))
-                    Dim snLotNumber As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberOrderLotNumber", TagObs.ExtendedSerialTag.LotNumber))
-                    Dim snCustomerNumber As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberCustomerNumber", TagObs.ExtendedSerialTag.CustomerNumber, 50, True))
+                    sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumber", CUShort(TagObs.ExtendedSerialTag.SerialNumber)))
+                    sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberOrderNumber1", TagObs.ExtendedSerialTag.OrderNumber1))
+                    sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberOrderNumber2", TagObs.ExtendedSerialTag.OrderNumber2, 50, True))
+                    sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberOrderLotNumber", TagObs.ExtendedSerialTag.LotNumber))
+                    sqlComm.Parameters.Add(CreateSqlParameter("@SerialNumberCustomerNumber", TagObs.ExtendedSerialTag.CustomerNumber, 50, True))
                 Else
                     sqlComm.Parameters.AddWithValue("@SerialNumber", DBNull.Value)
-                    Dim snOrderNumber1 As SqlParameter = sqlComm.Parameters.AddWithValue("@SerialNumberOrderNumber1", DBNull.Value)
-                    Dim snOrderNumber2 As SqlParameter = sqlComm.Parameters.AddWithValue("@SerialNumberOrderNumber2", DBNull.Value)
-                    Dim snLotNumber As SqlParameter = sqlComm.Parameters.AddWithValue("@SerialNumberOrderLotNumber", DBNull.Value)
-                    Dim snCustomerNumber As SqlParameter = sqlComm.Parameters.AddWithValue("@SerialNumberCustomerNumber", DBNull.Value)
+                    sqlComm.Parameters.AddWithValue("@SerialNumberOrderNumber1", DBNull.Value)
+                    sqlComm.Parameters.AddWithValue("@SerialNumberOrderNumber2", DBNull.Value)
+                    sqlComm.Parameters.AddWithValue("@SerialNumberOrderLotNumber", DBNull.Value)
+                    sqlComm.Parameters.AddWithValue("@SerialNumberCustomerNumber", DBNull.Value)
                 End If
-                Dim tagCtlCodeCBSCName As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@StationName", TagObs.StationName, 50, True))
-                Dim tagRdrId As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@ReaderId", TagObs.ReaderId))
-                Dim tagRdrAntenna As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@Antenna", TagObs.Antenna))
-                Dim tagRdrTagRead As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@TagRead", TagObs.TagRead, True))
-                Dim tagRdrRdrEng As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@ErrorCode", TagObs.ErrorCode))
-                Dim tagCtlCodeCode1 As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@Code1", TagObs.Code1, 50, True))
+                sqlComm.Parameters.Add(CreateSqlParameter("@StationName", TagObs.StationName, 50, True))
+                sqlComm.Parameters.Add(CreateSqlParameter("@ReaderId", TagObs.ReaderId))
+                sqlComm.Parameters.Add(CreateSqlParameter("@Antenna", TagObs.Antenna))
+                sqlComm.Parameters.Add(CreateSqlParameter("@TagRead", TagObs.TagRead, True))
+                sqlComm.Parameters.Add(CreateSqlParameter("@ErrorCode", TagObs.ErrorCode))
+                sqlComm.Parameters.Add(CreateSqlParameter("@Code1", TagObs.Code1, 50, True))
                 sqlComm.Parameters.Add(CreateSqlParameter("@OrderNumber", TagObs.OrderNumber, 50, True))
                 sqlComm.Parameters.Add(CreateSqlParameter("@LotNumber", TagObs.LotNumber, 50, True))
-                Dim tagCtlCodeCustomerNbr As SqlParameter = sqlComm.Parameters.Add(CreateSqlParameter("@CustomerNumber", TagObs.CustomerNumber, 50, True))
+                sqlComm.Parameters.Add(CreateSqlParameter("@CustomerNumber", TagObs.CustomerNumber, 50, True))
                 ' Only exactly one affected row counts as saved. Any other count, or an exception,
                 ' returns False.
                 Success = (sqlComm.ExecuteNonQuery() = 1)
@@ -436,7 +436,7 @@ Public Class GalaxyTrackData
                 csr = Toter.StationReply.CopyFromCoreMessage(stnMast)
                 ' IsLoggedOn is True only when the station lookup succeeded. A failed lookup still
                 ' raises the event, with False.
-                RaiseEvent ClientConnectionChanged(stnMast, If(stnMast.HasError, 1, 0) = 0)
+                RaiseEvent ClientConnectionChanged(stnMast, Not stnMast.HasError)
             Else
                 csr = New Toter.StationReply(Toter.ErrorCode.NoDatabaseConnection, "StationLogOn")
             End If
@@ -479,7 +479,7 @@ Public Class GalaxyTrackData
             Using sqlComm As SqlCommand = cn.CreateCommand
                 sqlComm.CommandText = "spGalaxyTrackGetStationMasterByIPAddress"
                 sqlComm.CommandType = CommandType.StoredProcedure
-                Dim ipParam As SqlParameter = sqlComm.Parameters.AddWithValue("@IPAddress", IPAddress)
+                sqlComm.Parameters.AddWithValue("@IPAddress", IPAddress)
                 Using rdr As SqlDataReader = sqlComm.ExecuteReader()
                     If rdr.Read Then
                         stnMast = New StationMaster
@@ -534,7 +534,7 @@ Public Class GalaxyTrackData
         Return Success
     End Function
 
-    Friend Function TestDatabaseConnection() As Object
+    Friend Function TestDatabaseConnection() As Boolean
         Dim Success As Boolean = False
 
         Using dbSql As SqlConnection = New SqlConnection(AppDataPath.GetGalaxyConnectionString())

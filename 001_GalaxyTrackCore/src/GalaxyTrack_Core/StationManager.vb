@@ -38,7 +38,7 @@ Public Class StationManager
 	''' Only signals. The reload runs later on the manager thread.
 	''' </summary>
 	Public Sub UpdateStationList()
-		Dim Success As Boolean = mUpdateStationList.Set()
+		mUpdateStationList.Set()
 	End Sub
 
 	Public Overrides ReadOnly Property Name As String
@@ -71,7 +71,7 @@ Public Class StationManager
 			If mUpdateStationList.WaitOne(25, False) = True Then
 				' Reset before reloading so that a Set arriving during the reload stays signalled
 				' and triggers another pass.
-				Dim Success As Boolean = mUpdateStationList.Reset()
+				mUpdateStationList.Reset()
 				ResetAllStations()
 			ElseIf mCheckForIdleStationsEvent.WaitOne(25, False) = True Then
 				mCheckForIdleStationsEvent.Reset()
@@ -135,9 +135,9 @@ Public Class StationManager
 
 		Try
 			Dim StnMasterList As List(Of StationMaster) = Nothing
-			' LoadSuccess is not checked. If StnMasterList stays Nothing, Count throws and the
+			' Its result is not checked. If StnMasterList stays Nothing, Count throws and the
 			' Catch below handles it.
-			Dim LoadSuccess As Boolean = GalaxyTrackData.LoadAllStations(StnMasterList)
+			GalaxyTrackData.LoadAllStations(StnMasterList)
 
 			If StnMasterList.Count > 0 Then
 				mStnInfoList = New List(Of StationInfo)
@@ -201,7 +201,7 @@ Public Class StationManager
 				' Removal happens after the enumeration because a List cannot change while it is
 				' being enumerated.
 				For Each StnInfo As StationInfo In StnArchiveList
-					Dim Success As Boolean = mStnInfoList.Remove(StnInfo)
+					mStnInfoList.Remove(StnInfo)
 					RaiseEvent StationChanged(StationEventType.Removed, StnInfo)
 				Next
 
@@ -401,7 +401,7 @@ Public Class StationManager
 		Else
 			' An unknown host triggers a full reload from configuration instead of being added
 			' here.
-			Dim Success As Boolean = mUpdateStationList.Set()
+			mUpdateStationList.Set()
 		End If
 	End Sub
 	Private Sub OnStationTransactionReceived(ByVal StnMaster As StationMaster, ByVal TransData As String)
@@ -433,7 +433,7 @@ Public Class StationManager
 
 			RaiseEvent StationChanged(StationEventType.LocalConnectionChanged, StnInfo)
 		Else
-			Dim Success As Boolean = mUpdateStationList.Set()
+			mUpdateStationList.Set()
 		End If
 	End Sub
 
