@@ -1,7 +1,7 @@
 Imports System.Configuration, Westwind.Utilities.Configuration
 Imports System.IO
 Imports System.ServiceProcess
-Imports RenleTro, RenleTro.GalaxyTrack.BusinessObjects.MasterSpas
+Imports RenleTro
 Namespace GalaxyTrack_UI
 Public Class StationConfiguration
     Inherits AppConfiguration

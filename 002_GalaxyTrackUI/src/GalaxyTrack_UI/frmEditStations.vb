@@ -194,8 +194,7 @@ Public Class frmEditStations
 
         ' Add saved stations in view order
         For Each snamestr As String In sViewOrder
-            For Each sobj As StationMaster In slist
-                Dim thisstation As StationMaster = sobj
+            For Each thisstation As StationMaster In slist
                 If thisstation.Name = snamestr Then
                     ' Exit For must directly follow Remove. Going on with this For Each after
                     ' changing slist would throw, and leaving at once also keeps a station from
@@ -498,8 +497,7 @@ Public Class frmEditStations
     Private Function StationByName(ByVal StationName As String) As StationMaster
         Dim slist As List(Of StationMaster) = _dbman.GetStationList
         ' First exact name match wins. Nothing means not found, and callers treat that as failure.
-        For Each sobj As StationMaster In slist
-            Dim thisstation As StationMaster = sobj
+        For Each thisstation As StationMaster In slist
             If thisstation.Name = StationName Then
                 Return thisstation
             End If

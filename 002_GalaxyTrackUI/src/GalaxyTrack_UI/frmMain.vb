@@ -3,7 +3,6 @@ Imports System.ServiceProcess
 Imports RenleTro
 Imports RenleTro.Utility
 Imports RenleTro.Logger
-Imports RenleTro.Configuration
 Imports RenleTro.Threading
 Imports RenleTro.GalaxyTrack.Toter
 Imports AppStartup
@@ -205,7 +204,7 @@ Public Class frmMain
 
         SetStatusLabel(Me.tsslDatabaseStatus, "Database", mDbMgr.IsOpen)
         ' Starts as disconnected. Only ConnectionStatusChanged reports a live connection.
-        SetStatusLabel2(Me.tsslHostServiceStatus, GT_SVCNAME, False)
+        SetServiceStatusLabel(Me.tsslHostServiceStatus, GT_SVCNAME, False)
 
         mSvcMon = New ServiceMonitor(GT_SVCNAME)
 
@@ -434,7 +433,7 @@ Public Class frmMain
 
                     ' The connection handler was just removed, so no disconnect event will arrive
                     ' to update this label.
-                    SetStatusLabel2(tsslHostServiceStatus, GT_SVCNAME, False)
+                    SetServiceStatusLabel(tsslHostServiceStatus, GT_SVCNAME, False)
                 End If
         End Select
 
@@ -459,7 +458,7 @@ Public Class frmMain
             Exit Sub
         End If
 
-        SetStatusLabel2(tsslHostServiceStatus, GT_SVCNAME, isConnected)
+        SetServiceStatusLabel(tsslHostServiceStatus, GT_SVCNAME, isConnected)
 
         If isConnected = True Then
             ' Each connect repopulates the grid, adding stations that appeared while disconnected.
@@ -562,8 +561,8 @@ Public Class frmMain
             statusLabel.ForeColor = Color.White
             statusLabel.BackColor = Color.Red
 
-            ' Only this variant sets a restart hint. SetStatusLabel2 leaves any existing tooltip
-            ' in place on disconnect.
+            ' Only this variant sets a restart hint. SetServiceStatusLabel leaves any existing
+            ' tooltip in place on disconnect.
             statusLabel.ToolTipText = "Could not start " + name + ". Please try restarting the application."
 
             statusLabel.AutoToolTip = False
@@ -577,8 +576,8 @@ Public Class frmMain
         Me.Refresh()
     End Sub
 
-    Private Sub SetStatusLabel2(ByVal statusLabel As ToolStripStatusLabel,
-                               ByVal name As String, ByVal connected As Boolean)
+    Private Sub SetServiceStatusLabel(ByVal statusLabel As ToolStripStatusLabel,
+                                      ByVal name As String, ByVal connected As Boolean)
 
         Me.SuspendLayout()
 

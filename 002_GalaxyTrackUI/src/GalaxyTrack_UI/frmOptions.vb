@@ -54,9 +54,9 @@ Public Class frmOptions
 
         ' select the default option
         tvwOptions.SelectedNode = tvwOptions.Nodes(0)
-        ' - call handler directly in order to setup the first option earlier
+        ' - show its panel directly in order to setup the first option earlier
         '   than the Load event is handled. Otherwise, the panel disappeared
-        ApplicationController_OptionsChanged(tvwOptions.Nodes(0))
+        ShowOptionPanel(tvwOptions.Nodes(0))
 
         ' visually select the default option
         tvwOptions.Select()
@@ -69,7 +69,7 @@ Public Class frmOptions
     ' Handles some changes in selected option.
     ' Changes in sub-options is not handled here.
     Private Sub tvwOptions_AfterSelect(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvwOptions.AfterSelect
-        ApplicationController_OptionsChanged(e.Node)
+        ShowOptionPanel(e.Node)
     End Sub
 
 #End Region
@@ -324,7 +324,7 @@ Public Class frmOptions
 
     ' Shows the options panel that belongs to the given tree node
     ' and hides the panel shown before.
-    Private Sub ApplicationController_OptionsChanged(ByVal node As TreeNode)
+    Private Sub ShowOptionPanel(ByVal node As TreeNode)
         ' Maps the node to its panel by swapping the three-character prefix, e.g. "nodDatabase"
         ' becomes "pnlDatabase". A node whose name is shorter than three characters makes
         ' Substring throw. A node with no matching panel leaves the current panel showing.
