@@ -3,7 +3,7 @@ Imports GalaxyTrackHostLibrary
 Imports RenleTro.GalaxyTrack.Toter
 
 ''' <summary>
-''' The Core's DBManager calls (C11) and the database purge (C10) against the stand-in SQL Server.
+''' The Core's DBManager calls and the database purge against the stand-in SQL Server.
 ''' </summary>
 Public Class CoreDatabaseTests
     Private Shared Function OpenDb() As DBManager

@@ -5,7 +5,7 @@ Imports RenleTro.Logger
 Imports RenleTro.Threading
 
 ''' <summary>
-''' The logger, thread and status rules that the Core's jobs rest on. The logger is one per process,
+''' The logger, thread and status rules that the Core's services rest on. The logger is one per process,
 ''' so these run in one collection.
 ''' </summary>
 <Collection("Logger")>

@@ -4,7 +4,7 @@ Imports GalaxyTrackHostLibrary
 Imports RenleTro.GalaxyTrack.Toter
 
 ''' <summary>
-''' The Core's jobs (C1-C9) through its services, as reader stations and the UI call them.
+''' The Core through its services, as reader stations and the UI call them.
 ''' </summary>
 Public Class CoreServiceTests
     Private Shared Function SerialObservation(ByVal Serial As Integer, ByVal ShopOrder As String, ByVal Customer As String) As TagObservation

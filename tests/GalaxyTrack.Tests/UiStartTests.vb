@@ -3,7 +3,7 @@ Imports GalaxyTrack_UI
 Imports Microsoft.VisualBasic.ApplicationServices
 
 ''' <summary>
-''' The UI's start (U1), its check boxes (U3), its database event log (U8) and Exit (U9).
+''' The UI's start, its check boxes, its database event log and Exit.
 ''' </summary>
 Public Class UiStartTests
     <Fact>

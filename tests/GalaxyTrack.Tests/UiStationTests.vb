@@ -4,8 +4,8 @@ Imports RenleTro.GalaxyTrack.Toter
 Imports System.Windows.Forms
 
 ''' <summary>
-''' The UI's station jobs: the monitor grid (U2), Edit Station Configuration (U4), Options (U5) and
-''' Force Database Update (U6), against the Core hosted in the test process and the stand-in SQL Server.
+''' The UI's station work: the monitor grid, Edit Station Configuration, Options and
+''' Force Database Update, against the Core hosted in the test process and the stand-in SQL Server.
 ''' </summary>
 Public Class UiStationTests
     Private Shared Sub WhenConnected(ByVal Action As Action(Of frmMain))
