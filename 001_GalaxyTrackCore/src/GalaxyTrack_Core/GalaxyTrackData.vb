@@ -49,7 +49,6 @@ Public Class GalaxyTrackData
     Private Shared DBActive As New DatabaseStatus("Activity Database", False, "")
 
     Public Function IsSerialNumberDuplicate(ByVal CustomerNbr As String, ByVal SerialNumber As String, ByRef IsDuplicate As Boolean) As Toter.StationReply Implements RenleTro.GalaxyTrack.Toter.IGalaxyTrackData.IsSerialNumberDuplicate
-        Dim tmrTime As Stopwatch = Stopwatch.StartNew()
         Dim clientIPAddress As String = FindIPAddress()
         Dim csr As New Toter.StationReply(Toter.ErrorCode.NoError, SourceCodeLineString)
         Dim stnMast As StationMaster = Nothing
@@ -87,13 +86,11 @@ Public Class GalaxyTrackData
                 csr = New Toter.StationReply(Toter.ErrorCode.NoDatabaseConnection, "IsDuplicate")
             End If
         End Using
-        tmrTime.Stop()
 
         Return csr
     End Function
 
     Public Function GetSalesData(ByVal ShopOrder As String) As Toter.SalesDataReply Implements RenleTro.GalaxyTrack.Toter.IGalaxyTrackData.GetSalesData
-        Dim tmrTime As Stopwatch = Stopwatch.StartNew()
         Dim clientIPAddress As String = FindIPAddress()
         ' If the Galaxy database cannot be opened, stnMast stays Nothing and this DontKnow reply
         ' is returned unchanged.
@@ -303,7 +300,6 @@ Public Class GalaxyTrackData
         Return SetStationStatus_v2(status)
     End Function
     Public Function SetStationStatus_v2(Status As RenleTro.GalaxyTrack.Toter.StationStatus) As RenleTro.GalaxyTrack.Toter.StationReply Implements RenleTro.GalaxyTrack.Toter.IGalaxyTrackData.SetStationStatus_v2
-        Dim tmrTime As Stopwatch = Stopwatch.StartNew()
         Dim clientIPAddress As String = FindIPAddress()
         Dim csr As New RenleTro.GalaxyTrack.Toter.StationReply(RenleTro.GalaxyTrack.Toter.ErrorCode.DontKnow, "SetStationStatus_v2")
         Dim stnMast As StationMaster = Nothing
@@ -319,7 +315,6 @@ Public Class GalaxyTrackData
                 End If
             End If
         End Using
-        tmrTime.Stop()
 
         ' CurrentTime is stamped on every path, including when the database cannot be opened.
         csr.CurrentTime = TimeStamp()
@@ -329,7 +324,6 @@ Public Class GalaxyTrackData
     ''' Looks up the station that sent the tag observation and saves the observation for that station.
     ''' </summary>
     Public Function LogTagObservation(TagObs As RenleTro.GalaxyTrack.Toter.TagObservation) As RenleTro.GalaxyTrack.Toter.StationReply Implements RenleTro.GalaxyTrack.Toter.IGalaxyTrackData.LogTagObservation
-        Dim tmrTime As Stopwatch = Stopwatch.StartNew()
         Dim clientIPAddress As String = FindIPAddress()
         Dim csr As New RenleTro.GalaxyTrack.Toter.StationReply(RenleTro.GalaxyTrack.Toter.ErrorCode.DontKnow, "LogTagObservation")
         Dim stnMast As StationMaster = Nothing
@@ -356,7 +350,6 @@ Public Class GalaxyTrackData
                 End If
             End If
         End Using
-        tmrTime.Stop()
 
         csr.CurrentTime = TimeStamp()
         Return csr
@@ -366,7 +359,6 @@ Public Class GalaxyTrackData
     ''' </summary>
     Private Function LogCurrentTagObservation(ByVal cn As SqlConnection, ByVal TagObs As Toter.TagObservation) As Boolean
         Dim Success As Boolean = False
-        Dim Reason As String = ""
 
         Try
             Using sqlComm As SqlCommand = cn.CreateCommand
@@ -414,10 +406,6 @@ Public Class GalaxyTrackData
             LogMessage(LogLevel.Error, "Unable to log tag observation. ({0})", ex)
         End Try
 
-        If Not Success AndAlso Reason Is Nothing Then
-            Reason = "Unknown error logging tag observation " & TagObs.ToString() & " from ExecuteNonQuery."
-        End If
-
         Return Success
     End Function
     ''' <summary>
@@ -425,7 +413,6 @@ Public Class GalaxyTrackData
     ''' by the address of the caller and listeners are told whether it is logged on.
     ''' </summary>
     Public Function StationLogOn() As RenleTro.GalaxyTrack.Toter.StationReply Implements RenleTro.GalaxyTrack.Toter.IGalaxyTrackData.StationLogOn
-        Dim tmrTime As Stopwatch = Stopwatch.StartNew()
         Dim csr As New RenleTro.GalaxyTrack.Toter.StationReply(Toter.ErrorCode.DontKnow, "StationLogOn")
         Dim clientIPAddress As String = FindIPAddress()
         Dim stnMast As StationMaster = Nothing
@@ -441,13 +428,11 @@ Public Class GalaxyTrackData
                 csr = New Toter.StationReply(Toter.ErrorCode.NoDatabaseConnection, "StationLogOn")
             End If
         End Using
-        tmrTime.Stop()
 
         csr.CurrentTime = TimeStamp()
         Return csr
     End Function
     Public Function StationLogOff() As RenleTro.GalaxyTrack.Toter.StationReply Implements RenleTro.GalaxyTrack.Toter.IGalaxyTrackData.StationLogOff
-        Dim tmrTime As Stopwatch = Stopwatch.StartNew()
         Dim clientIPAddress As String = FindIPAddress()
         Dim csr As New RenleTro.GalaxyTrack.Toter.StationReply(Toter.ErrorCode.NoError, "StationLogOff")
         Dim stnMast As StationMaster = Nothing
@@ -462,7 +447,6 @@ Public Class GalaxyTrackData
                 csr = New Toter.StationReply(Toter.ErrorCode.NoDatabaseConnection, "StationLogOff")
             End If
         End Using
-        tmrTime.Stop()
 
         csr.CurrentTime = TimeStamp()
         Return csr

@@ -22,7 +22,7 @@ Public Class StationConfiguration
     Const DEFAULT_MINIMIZETOSYSTRAY As Boolean = False
 
     Const DEFAULT_SQLDATASOURCE As String = ".\SQLExpress"
-    Const DEFAULT_SQLINTIALCATALOG As String = "GalaxyTrack"
+    Const DEFAULT_SQLINITIALCATALOG As String = "GalaxyTrack"
     Const DEFAULT_SQLINTEGRATEDSECURITY As Boolean = True
     Const DEFAULT_SQLUSER As String = ""
     Const DEFAULT_SQLPASSWORD As String = ""
@@ -102,7 +102,7 @@ Public Class StationConfiguration
         Me.MinimizeToSysTray = DEFAULT_MINIMIZETOSYSTRAY
 
         Me.SQLDataSource = DEFAULT_SQLDATASOURCE
-        Me.SQLInitialCatalog = DEFAULT_SQLINTIALCATALOG
+        Me.SQLInitialCatalog = DEFAULT_SQLINITIALCATALOG
         Me.SQLIntegratedSecurity = DEFAULT_SQLINTEGRATEDSECURITY
         Me.SQLUser = DEFAULT_SQLUSER
         Me.SQLPassword = DEFAULT_SQLPASSWORD
